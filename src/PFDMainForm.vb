@@ -49,7 +49,7 @@ Partial Public Class PFDMainForm
     Private m_NewUnitOperation As UnitOperationBase
     Private m_NewUnitPosition As Point
 
-    Private m_ParentWindow As System.Windows.Window
+    Private m_ParentWindow As Object
     ''' <summary>
     ''' True while Ctrl is held after the key-down switched modes.
     ''' </summary>
@@ -627,9 +627,9 @@ Partial Public Class PFDMainForm
                 End If
             End If
         End If
-        ' Runs after every drop, including one refused in dynamic mode.
-        Dim mainWindow As System.Windows.Window = System.Windows.Application.Current.MainWindow
-        mainWindow.AllowDrop = True
+        ' Runs after every drop, including one refused in dynamic mode: re-enables drops on the
+        ' hosting WPF window, late-bound and only when one is set.
+        If m_ParentWindow IsNot Nothing Then m_ParentWindow.AllowDrop = True
 
     End Sub
 
@@ -1355,6 +1355,7 @@ Partial Public Class PFDMainForm
             Return False
         End If
         m_PFDManager.PasteObjects(location)
+        Return True
     End Function
 
     Public Function PasteObjects() As Boolean

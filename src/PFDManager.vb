@@ -917,7 +917,7 @@ Public Class PFDManager
   ''' Holds the Array of unit
   ''' </summary>
   ''' <remarks></remarks>
-  Private m_unitArray() As String
+  Friend m_unitArray() As String
 
   ''' <summary>
   ''' Appends the preferred unit in brackets: if GetUnitString returns "bar", "Pressure" becomes
