@@ -117,7 +117,7 @@ Partial Public Class AnnotationEditor
 	''' </summary>
 	Private Function GetEnumForNonEnglishCulture(uiString As String) As FlarenetFramework.Common.en_Alignement
 		Dim result As FlarenetFramework.Common.en_Alignement = Nothing
-		For Each name In [Enum].GetNames(GetType(FlarenetFramework.Common.en_Alignement))
+		For Each name As String In [Enum].GetNames(GetType(FlarenetFramework.Common.en_Alignement))
 			If String.Compare(FnetResources.ResourceHelper.GetString("Content_" & name), uiString, True) = 0 Then
 				result = CType([Enum].Parse(GetType(Common.en_Alignement), name), Common.en_Alignement)
 				Exit For

@@ -77,8 +77,8 @@ Public Class MainWindow
     ''' </summary>
     Private Sub PFDMainForm1_DisplayLabelTypeChanged() Handles PFDMainForm1.DisplayLabelTypeChanged
         LabelCombo.Items.Clear()
-        For Each name In PFDMainForm1.m_PFDManager.m_unitArray
-            LabelCombo.Items.Add(PFDMainForm1.GetTextLabelWithUnit(name))
+        For Each variableName As String In PFDMainForm1.m_PFDManager.m_unitArray
+            LabelCombo.Items.Add(PFDMainForm1.GetTextLabelWithUnit(variableName))
         Next
         LabelCombo.SelectedIndex = Array.IndexOf(PFDMainForm1.m_PFDManager.m_unitArray, m_LabelVariable)
     End Sub

@@ -8,7 +8,6 @@ Imports Infragistics.Win.Printing
 Imports System.Collections.ObjectModel
 Imports FnetResources
 Imports Microsoft.Practices.Composite.Events
-Imports PFD.LocateObjectDialog
 Imports System.Windows.Forms.VisualStyles
 Imports Infragistics.Documents.Reports.Grid
 Imports Infragistics.Documents.Reports.Report.Section

@@ -1879,7 +1879,7 @@ Public Class PFDManager
     'FYI: The is an easier way to load the images and you only have to add them to the project once.
 
     'Add normal and rotated versions of each image
-    For Each typeName In UnitOperationBase.UnitOperationTypeNames
+    For Each typeName As String In UnitOperationBase.UnitOperationTypeNames
       ' r runs over all eight RotateFlipType values (0 to 7), so each type gets one image per
       ' rotation and flip.
       For r As Integer = 0 To 7
