@@ -90,12 +90,16 @@ Public NotInheritable Class Host
     ''' number of dialogs answered.
     ''' </summary>
     Public Shared Function Answer(result As DialogResult, action As Action) As Integer
+        Return Answer(Sub(dialog) dialog.DialogResult = result, action)
+    End Function
+
+    Public Shared Function Answer(reply As Action(Of Form), action As Action) As Integer
         Dim count As Integer = 0
         Using timer As New Timer With {.Interval = 300}
             AddHandler timer.Tick, Sub()
                                        For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(w) w.Modal).ToList()
                                            count += 1
-                                           f.DialogResult = result
+                                           reply(f)
                                        Next
                                    End Sub
             timer.Start()

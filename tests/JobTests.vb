@@ -330,6 +330,25 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub J14_SaveImageWritesTheDiagramAsALandscapePdf()
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "pfd-save-image.pdf")
+        IO.File.Delete(file)
+        Using host As New Host(Sub() Host.NewUnit(Of Pipe)(100, 100))
+            Host.Answer(Sub(dialog)
+                            Dim boxes = dialog.Controls.OfType(Of ComboBox)().Where(Function(c) c.GetType() Is GetType(ComboBox)).ToList()
+                            Dim fileType = boxes.Single(Function(c) c.Text.StartsWith("Enhanced"))
+                            boxes.Single(Function(c) c IsNot fileType).Text = file
+                            fileType.SelectedIndex = 1
+                            dialog.Controls.OfType(Of Button)().Single(Function(b) b.Text = "Save").PerformClick()
+                        End Sub, Sub() host.Pfd.SaveImage())
+            Dim pdf = IO.File.ReadAllText(file)
+            Assert.StartsWith("%PDF", pdf)
+            Assert.Contains("/MediaBox[0 0 842 595]", pdf)
+            Assert.Equal(1, host.Flow.Zoom.X)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub J15_CopyImagePutsVisibleAreaOrFullExtentOnTheClipboardAndWarnsWithoutSelection()
         Using host As New Host(Sub() Host.NewUnit(Of Pipe)(100, 100))
             Clipboard.Clear()
