@@ -32,6 +32,21 @@ Public NotInheritable Class Host
     End Property
 
     ''' <summary>
+    ''' A host whose case holds a relief valve at (100, 100) feeding the inlet of a pipe at
+    ''' (300, 100), and what else the action adds.
+    ''' </summary>
+    Public Shared Function ValveOnPipe(Optional more As Action = Nothing) As Host
+        Return New Host(Sub()
+                            NewUnit(Of ReliefValve)(100, 100).AddConnection(ConnectionPosition.Left, New ConnectionInfo(ConnectionPosition.Left, NewUnit(Of Pipe)(300, 100)))
+                            If more IsNot Nothing Then more()
+                        End Sub)
+    End Function
+
+    Public Shared Function First(Of T As UnitOperationBase)() As T
+        Return FlarenetApplication.Instance.GetUnitOps().OfType(Of T)().First()
+    End Function
+
+    ''' <summary>
     ''' A new unit of the type in the current case, stored at the given position.
     ''' </summary>
     Public Shared Function NewUnit(Of T As UnitOperationBase)(x As Single, y As Single) As T

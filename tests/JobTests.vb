@@ -17,13 +17,9 @@ Public Class JobTests
 
     <Fact>
     Public Sub J01_OpenDrawsPipesUnitsLinksLabelsPinsAndAnnotations()
-        Dim pipe As Pipe = Nothing, valve As ReliefValve = Nothing, note As New Annotation With {.Text = "Note", .Location = New PointF(50, 50)}
-        Using host As New Host(Sub()
-                                   valve = Host.NewUnit(Of ReliefValve)(100, 100)
-                                   pipe = Host.NewUnit(Of Pipe)(300, 100)
-                                   valve.AddConnection(ConnectionPosition.Left, New ConnectionInfo(ConnectionPosition.Left, pipe))
-                                   FlarenetApplication.Instance.CurrentCase.AnnoManager.AddAnnotation(note)
-                               End Sub)
+        Dim note As New Annotation With {.Text = "Note", .Location = New PointF(50, 50)}
+        Using host = Host.ValveOnPipe(Sub() FlarenetApplication.Instance.CurrentCase.AnnoManager.AddAnnotation(note))
+            Dim pipe = Host.First(Of Pipe)(), valve = Host.First(Of ReliefValve)()
             Assert.Equal(New PointF(300, 100), host.NodeOf(pipe).Location)
             Assert.Equal(pipe.Name, host.Manager.FindLabel(host.NodeOf(pipe)).Text)
             Assert.Equal(Color.Red, host.Pin(pipe, ConnectionPosition.Left).FillColor)
@@ -144,13 +140,8 @@ Public Class JobTests
 
     <Fact>
     Public Sub J06_PasteMakesNewConnectedUnitsWithSourceDataAndUniqueNamesAndCutRemoves()
-        Dim pipe As Pipe = Nothing, valve As ReliefValve = Nothing
-        Using host As New Host(Sub()
-                                   pipe = Host.NewUnit(Of Pipe)(300, 100)
-                                   valve = Host.NewUnit(Of ReliefValve)(100, 100)
-                                   valve.AddConnection(ConnectionPosition.Left, New ConnectionInfo(ConnectionPosition.Left, pipe))
-                                   valve.SrcData.MassFlow.Value = 12
-                               End Sub)
+        Using host = Host.ValveOnPipe(Sub() Host.First(Of ReliefValve)().SrcData.MassFlow.Value = 12)
+            Dim pipe = Host.First(Of Pipe)(), valve = Host.First(Of ReliefValve)()
             host.Flow.SelectedItem = host.NodeOf(pipe)
             host.NodeOf(valve).Selected = True
             Assert.True(host.Pfd.CopyObjects())
@@ -176,13 +167,9 @@ Public Class JobTests
 
     <Fact>
     Public Sub J07_DeleteRemovesUnitsLinksAndAnnotationsAfterConfirmation()
-        Dim pipe As Pipe = Nothing, valve As ReliefValve = Nothing, note As New Annotation With {.Text = "Note", .Location = New PointF(400, 400)}
-        Using host As New Host(Sub()
-                                   pipe = Host.NewUnit(Of Pipe)(300, 100)
-                                   valve = Host.NewUnit(Of ReliefValve)(100, 100)
-                                   valve.AddConnection(ConnectionPosition.Left, New ConnectionInfo(ConnectionPosition.Left, pipe))
-                                   FlarenetApplication.Instance.CurrentCase.AnnoManager.AddAnnotation(note)
-                               End Sub)
+        Dim note As New Annotation With {.Text = "Note", .Location = New PointF(400, 400)}
+        Using host = Host.ValveOnPipe(Sub() FlarenetApplication.Instance.CurrentCase.AnnoManager.AddAnnotation(note))
+            Dim pipe = Host.First(Of Pipe)(), valve = Host.First(Of ReliefValve)()
             Dim link = host.Pin(valve, ConnectionPosition.Left).Links.Single()
             host.Flow.SelectedItem = link
             host.Pfd.DeleteToolStripMenuItem.PerformClick()
@@ -205,12 +192,8 @@ Public Class JobTests
 
     <Fact>
     Public Sub J08_RotateAndFlipStoreTheTypeMovePinsAndLinksFollow()
-        Dim pipe As Pipe = Nothing, valve As ReliefValve = Nothing
-        Using host As New Host(Sub()
-                                   pipe = Host.NewUnit(Of Pipe)(300, 100)
-                                   valve = Host.NewUnit(Of ReliefValve)(100, 100)
-                                   valve.AddConnection(ConnectionPosition.Left, New ConnectionInfo(ConnectionPosition.Left, pipe))
-                               End Sub)
+        Using host = Host.ValveOnPipe()
+            Dim pipe = Host.First(Of Pipe)(), valve = Host.First(Of ReliefValve)()
             host.Flow.SelectedItem = host.NodeOf(pipe)
             Dim inlet = host.Pin(pipe, ConnectionPosition.Left)
             Dim before = inlet.Location
@@ -313,12 +296,8 @@ Public Class JobTests
 
     <Fact>
     Public Sub J13_RouteOrthogonalChangesEveryLinkAndLaterLinksThenBack()
-        Dim pipe As Pipe = Nothing, valve As ReliefValve = Nothing
-        Using host As New Host(Sub()
-                                   pipe = Host.NewUnit(Of Pipe)(300, 100)
-                                   valve = Host.NewUnit(Of ReliefValve)(100, 200)
-                                   valve.AddConnection(ConnectionPosition.Left, New ConnectionInfo(ConnectionPosition.Left, pipe))
-                               End Sub)
+        Using host = Host.ValveOnPipe()
+            Dim valve = Host.First(Of ReliefValve)()
             Assert.True(host.Pfd.RouteOrthogonal())
             Assert.Equal(LineStyle.OrthogonalEx, host.Pin(valve, ConnectionPosition.Left).Links.Single().Line.Style)
             host.Flow.SelectedItem = host.NodeOf(valve)

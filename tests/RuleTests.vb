@@ -170,12 +170,8 @@ Public Class RuleTests
 
     <Fact>
     Public Sub ALinkBetweenUnitsAlreadyConnectedIsRefused()
-        Dim pipe As Pipe = Nothing, valve As ReliefValve = Nothing
-        Using host As New Host(Sub()
-                                   pipe = Host.NewUnit(Of Pipe)(300, 100)
-                                   valve = Host.NewUnit(Of ReliefValve)(100, 100)
-                                   valve.AddConnection(ConnectionPosition.Left, New ConnectionInfo(ConnectionPosition.Left, pipe))
-                               End Sub)
+        Using host = Host.ValveOnPipe()
+            Dim pipe = Host.First(Of Pipe)(), valve = Host.First(Of ReliefValve)()
             host.Pfd.ArrangeConnect(False)
             host.Drag(host.CentreOf(host.NodeOf(pipe)), host.CentreOf(host.NodeOf(valve)))
             Assert.Equal(2, FlarenetApplication.Instance.GetUnitOps().Count)
