@@ -8,7 +8,7 @@ Imports PFD
 ''' </summary>
 Public Class JobTests
 
-    Private Shared Function Dropped(host As Host, unitType As Type) As UnitOperationBase
+    Private Shared Function Dropped(host As PfdHost, unitType As Type) As UnitOperationBase
         Dim before = FlarenetApplication.Instance.GetUnitOps().ToList()
         Dim data As New DataObject(New DragItem(unitType, New Bitmap(1, 1)))
         host.Handler("AddFlow1_DragDrop", host.Flow, New DragEventArgs(data, 0, 0, 0, DragDropEffects.Move, DragDropEffects.Move))
@@ -18,8 +18,8 @@ Public Class JobTests
     <Fact>
     Public Sub J01_OpenDrawsPipesUnitsLinksLabelsPinsAndAnnotations()
         Dim note As New Annotation With {.Text = "Note", .Location = New PointF(50, 50)}
-        Using host = Host.ValveOnPipe(Sub() FlarenetApplication.Instance.CurrentCase.AnnoManager.AddAnnotation(note))
-            Dim pipe = Host.First(Of Pipe)(), valve = Host.First(Of ReliefValve)()
+        Using host = PfdHost.ValveOnPipe(Sub() FlarenetApplication.Instance.CurrentCase.AnnoManager.AddAnnotation(note))
+            Dim pipe = PfdHost.First(Of Pipe)(), valve = PfdHost.First(Of ReliefValve)()
             Assert.Equal(New PointF(300, 100), host.NodeOf(pipe).Location)
             Assert.Equal(pipe.Name, host.Manager.FindLabel(host.NodeOf(pipe)).Text)
             Assert.Equal(Color.Red, host.Pin(pipe, ConnectionPosition.Left).FillColor)
@@ -34,7 +34,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub J02_DropAddsUnitAtDropPointAndIgnoresNewSourceElsewhere()
-        Using host As New Host(Sub() FlarenetApplication.Instance.GetScenarios().Add(New Scenario("Other")))
+        Using host As New PfdHost(Sub() FlarenetApplication.Instance.GetScenarios().Add(New Scenario("Other")))
             host.Pfd.ZoomTo(2)
             Cursor.Position = host.Pfd.PointToScreen(New Point(300, 200))
             Dim tee = Dropped(host, GetType(Tee))
@@ -49,7 +49,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub J02_DropWithEditOnAddKeepsOrRemovesUnitAsTheEditorAnswers()
-        Using host As New Host(Sub() FlarenetApplication.Instance.GetPreferences().EditOnAdd = True)
+        Using host As New PfdHost(Sub() FlarenetApplication.Instance.GetPreferences().EditOnAdd = True)
             Dim keep As Boolean = False
             AddHandler host.Pfd.UnitOperationDraggedIn, Sub(nodes As List(Of UnitOperationBase), ByRef result As Boolean) result = keep
             Assert.Null(Dropped(host, GetType(FlareTip)))
@@ -64,7 +64,7 @@ Public Class JobTests
     ''' <summary>
     ''' Drags in connect mode from the first unit's node to the second's, as the user does.
     ''' </summary>
-    Private Shared Sub Connect(host As Host, fromUnit As UnitOperationBase, toUnit As UnitOperationBase)
+    Private Shared Sub Connect(host As PfdHost, fromUnit As UnitOperationBase, toUnit As UnitOperationBase)
         host.Pfd.ArrangeConnect(False)
         host.Drag(host.CentreOf(host.NodeOf(fromUnit)), host.CentreOf(host.NodeOf(toUnit)))
     End Sub
@@ -72,12 +72,12 @@ Public Class JobTests
     <Fact>
     Public Sub J03_ConnectJoinsPipeAndUnitAndInsertsPipeOrConnectorBetweenLikes()
         Dim pipe1 As Pipe = Nothing, pipe2 As Pipe = Nothing, valve As ControlValve = Nothing, bleed As FlowBleed = Nothing, tip As FlareTip = Nothing
-        Using host As New Host(Sub()
-                                   pipe1 = Host.NewUnit(Of Pipe)(100, 100)
-                                   pipe2 = Host.NewUnit(Of Pipe)(300, 100)
-                                   valve = Host.NewUnit(Of ControlValve)(100, 300)
-                                   bleed = Host.NewUnit(Of FlowBleed)(100, 500)
-                                   tip = Host.NewUnit(Of FlareTip)(300, 500)
+        Using host As New PfdHost(Sub()
+                                   pipe1 = PfdHost.NewUnit(Of Pipe)(100, 100)
+                                   pipe2 = PfdHost.NewUnit(Of Pipe)(300, 100)
+                                   valve = PfdHost.NewUnit(Of ControlValve)(100, 300)
+                                   bleed = PfdHost.NewUnit(Of FlowBleed)(100, 500)
+                                   tip = PfdHost.NewUnit(Of FlareTip)(300, 500)
                                End Sub)
             Connect(host, valve, pipe1)
             Assert.True(valve.IsConnectedWith(pipe1))
@@ -98,8 +98,8 @@ Public Class JobTests
     <Fact>
     Public Sub J04_MovedUnitLabelAndAnnotationKeepTheirPositionsAndArrowKeysNudge()
         Dim pipe As Pipe = Nothing, note As New Annotation With {.Text = "Note", .Location = New PointF(400, 400)}
-        Using host As New Host(Sub()
-                                   pipe = Host.NewUnit(Of Pipe)(100, 100)
+        Using host As New PfdHost(Sub()
+                                   pipe = PfdHost.NewUnit(Of Pipe)(100, 100)
                                    FlarenetApplication.Instance.CurrentCase.AnnoManager.AddAnnotation(note)
                                End Sub)
             Dim start = host.CentreOf(host.NodeOf(pipe))
@@ -123,8 +123,8 @@ Public Class JobTests
     <Fact>
     Public Sub J05_SingleClickReportsAnnotationAndNodeLocationAndSelectAllSelectsNodes()
         Dim pipe As Pipe = Nothing, note As New Annotation With {.Text = "Note", .Location = New PointF(400, 400)}
-        Using host As New Host(Sub()
-                                   pipe = Host.NewUnit(Of Pipe)(100, 50)
+        Using host As New PfdHost(Sub()
+                                   pipe = PfdHost.NewUnit(Of Pipe)(100, 50)
                                    FlarenetApplication.Instance.CurrentCase.AnnoManager.AddAnnotation(note)
                                End Sub)
             Dim clicked As New List(Of Annotation)
@@ -140,8 +140,8 @@ Public Class JobTests
 
     <Fact>
     Public Sub J06_PasteMakesNewConnectedUnitsWithSourceDataAndUniqueNamesAndCutRemoves()
-        Using host = Host.ValveOnPipe(Sub() Host.First(Of ReliefValve)().SrcData.MassFlow.Value = 12)
-            Dim pipe = Host.First(Of Pipe)(), valve = Host.First(Of ReliefValve)()
+        Using host = PfdHost.ValveOnPipe(Sub() PfdHost.First(Of ReliefValve)().SrcData.MassFlow.Value = 12)
+            Dim pipe = PfdHost.First(Of Pipe)(), valve = PfdHost.First(Of ReliefValve)()
             host.Flow.SelectedItem = host.NodeOf(pipe)
             host.NodeOf(valve).Selected = True
             Assert.True(host.Pfd.CopyObjects())
@@ -168,8 +168,8 @@ Public Class JobTests
     <Fact>
     Public Sub J07_DeleteRemovesUnitsLinksAndAnnotationsAfterConfirmation()
         Dim note As New Annotation With {.Text = "Note", .Location = New PointF(400, 400)}
-        Using host = Host.ValveOnPipe(Sub() FlarenetApplication.Instance.CurrentCase.AnnoManager.AddAnnotation(note))
-            Dim pipe = Host.First(Of Pipe)(), valve = Host.First(Of ReliefValve)()
+        Using host = PfdHost.ValveOnPipe(Sub() FlarenetApplication.Instance.CurrentCase.AnnoManager.AddAnnotation(note))
+            Dim pipe = PfdHost.First(Of Pipe)(), valve = PfdHost.First(Of ReliefValve)()
             Dim link = host.Pin(valve, ConnectionPosition.Left).Links.Single()
             host.Flow.SelectedItem = link
             host.Pfd.DeleteToolStripMenuItem.PerformClick()
@@ -178,22 +178,22 @@ Public Class JobTests
 
             host.Flow.SelectedItem = host.NodeOf(pipe)
             host.NodeOf(note).Selected = True
-            Assert.Equal(1, Host.Answer(DialogResult.No, Sub() host.Handler("AddFlow1_KeyUp", host.Flow, New KeyEventArgs(Keys.Delete))))
+            Assert.Equal(1, PfdHost.Answer(DialogResult.No, Sub() host.Handler("AddFlow1_KeyUp", host.Flow, New KeyEventArgs(Keys.Delete))))
             Assert.Contains(pipe, FlarenetApplication.Instance.GetUnitOps())
-            Assert.Equal(1, Host.Answer(DialogResult.Yes, Sub() host.Handler("AddFlow1_KeyUp", host.Flow, New KeyEventArgs(Keys.Delete))))
+            Assert.Equal(1, PfdHost.Answer(DialogResult.Yes, Sub() host.Handler("AddFlow1_KeyUp", host.Flow, New KeyEventArgs(Keys.Delete))))
             Assert.DoesNotContain(pipe, FlarenetApplication.Instance.GetUnitOps())
             Assert.Empty(FlarenetApplication.Instance.CurrentCase.AnnoManager.Annotations)
             Assert.Null(host.NodeOf(pipe))
             Assert.Null(host.NodeOf(note))
 
-            Assert.Equal(1, Host.Answer(DialogResult.OK, Sub() host.Pfd.DeleteObjects()))
+            Assert.Equal(1, PfdHost.Answer(DialogResult.OK, Sub() host.Pfd.DeleteObjects()))
         End Using
     End Sub
 
     <Fact>
     Public Sub J08_RotateAndFlipStoreTheTypeMovePinsAndLinksFollow()
-        Using host = Host.ValveOnPipe()
-            Dim pipe = Host.First(Of Pipe)(), valve = Host.First(Of ReliefValve)()
+        Using host = PfdHost.ValveOnPipe()
+            Dim pipe = PfdHost.First(Of Pipe)(), valve = PfdHost.First(Of ReliefValve)()
             host.Flow.SelectedItem = host.NodeOf(pipe)
             Dim inlet = host.Pin(pipe, ConnectionPosition.Left)
             Dim before = inlet.Location
@@ -215,11 +215,11 @@ Public Class JobTests
     <Fact>
     Public Sub J09_DoubleClickOpensEditorForOneUnitOrSeveralOfOneTypeButNotValves()
         Dim units As New List(Of UnitOperationBase)
-        Using host As New Host(Sub()
-                                   units.Add(Host.NewUnit(Of Pipe)(100, 100))
-                                   units.Add(Host.NewUnit(Of Pipe)(300, 100))
-                                   units.Add(Host.NewUnit(Of ControlValve)(100, 300))
-                                   units.Add(Host.NewUnit(Of ControlValve)(300, 300))
+        Using host As New PfdHost(Sub()
+                                   units.Add(PfdHost.NewUnit(Of Pipe)(100, 100))
+                                   units.Add(PfdHost.NewUnit(Of Pipe)(300, 100))
+                                   units.Add(PfdHost.NewUnit(Of ControlValve)(100, 300))
+                                   units.Add(PfdHost.NewUnit(Of ControlValve)(300, 300))
                                End Sub)
             Dim opened As New List(Of List(Of UnitOperationBase))
             AddHandler host.Pfd.PFDDoubleClick, Sub(nodes) opened.Add(nodes)
@@ -228,7 +228,7 @@ Public Class JobTests
                 For Each i In selection
                     host.NodeOf(units(i)).Selected = True
                 Next
-                Host.Raise(host.Flow, "DoubleClick", EventArgs.Empty)
+                PfdHost.Raise(host.Flow, "DoubleClick", EventArgs.Empty)
             Next
             Assert.Equal(2, opened.Count)
             Assert.Equal({units(0)}, opened(0))
@@ -238,7 +238,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub J10_ZoomIsReportedStoredInTheCaseAndRestoredByANewView()
-        Using host As New Host(Sub() Host.NewUnit(Of Pipe)(700, 500))
+        Using host As New PfdHost(Sub() PfdHost.NewUnit(Of Pipe)(700, 500))
             Dim reported As New List(Of Double)
             AddHandler host.Pfd.PFDZoomFactorChanged, Sub(z) reported.Add(z)
             host.Handler("AddFlow1_KeyDown", host.Flow, New KeyEventArgs(Keys.Control Or Keys.Add))
@@ -261,14 +261,14 @@ Public Class JobTests
     <Fact>
     Public Sub J11_PanScrollsOnEmptyCanvasAndAClickOnOneItemLeavesPanMode()
         Dim pipe As Pipe = Nothing
-        Using host As New Host(Sub() pipe = Host.NewUnit(Of Pipe)(700, 500))
+        Using host As New PfdHost(Sub() pipe = PfdHost.NewUnit(Of Pipe)(700, 500))
             host.Pfd.ZoomTo(3)
             host.Pfd.PanModeClick(True)
             host.Drag(New Point(300, 300), New Point(200, 250))
             Assert.Equal(New Point(100, 50), host.Flow.ScrollPosition)
             Dim panModes As New List(Of Boolean)
             AddHandler host.Pfd.PanModeChanged, Sub(p) panModes.Add(p)
-            Host.Raise(host.Flow, "MouseDown", Host.Mouse(host.CentreOf(host.NodeOf(pipe))))
+            PfdHost.Raise(host.Flow, "MouseDown", PfdHost.Mouse(host.CentreOf(host.NodeOf(pipe))))
             Assert.Equal({False}, panModes)
         End Using
     End Sub
@@ -276,7 +276,7 @@ Public Class JobTests
     <Fact>
     Public Sub J12_GridTogglesCoarsensRefinesAndSnapsMoves()
         Dim pipe As Pipe = Nothing
-        Using host As New Host(Sub() pipe = Host.NewUnit(Of Pipe)(100, 100))
+        Using host As New PfdHost(Sub() pipe = PfdHost.NewUnit(Of Pipe)(100, 100))
             Assert.False(host.Pfd.ToggleGridDisplay())
             Assert.True(host.Flow.Grid.Draw)
             Assert.True(host.Pfd.ToggleGridDisplay())
@@ -296,8 +296,8 @@ Public Class JobTests
 
     <Fact>
     Public Sub J13_RouteOrthogonalChangesEveryLinkAndLaterLinksThenBack()
-        Using host = Host.ValveOnPipe()
-            Dim valve = Host.First(Of ReliefValve)()
+        Using host = PfdHost.ValveOnPipe()
+            Dim valve = PfdHost.First(Of ReliefValve)()
             Assert.True(host.Pfd.RouteOrthogonal())
             Assert.Equal(LineStyle.OrthogonalEx, host.Pin(valve, ConnectionPosition.Left).Links.Single().Line.Style)
             host.Flow.SelectedItem = host.NodeOf(valve)
@@ -312,8 +312,8 @@ Public Class JobTests
     Public Sub J14_SaveImageWritesTheDiagramAsALandscapePdf()
         Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "pfd-save-image.pdf")
         IO.File.Delete(file)
-        Using host As New Host(Sub() Host.NewUnit(Of Pipe)(100, 100))
-            Host.Answer(Sub(dialog)
+        Using host As New PfdHost(Sub() PfdHost.NewUnit(Of Pipe)(100, 100))
+            PfdHost.Answer(Sub(dialog)
                             Dim boxes = dialog.Controls.OfType(Of ComboBox)().Where(Function(c) c.GetType() Is GetType(ComboBox)).ToList()
                             Dim fileType = boxes.Single(Function(c) c.Text.StartsWith("Enhanced"))
                             boxes.Single(Function(c) c IsNot fileType).Text = file
@@ -329,22 +329,22 @@ Public Class JobTests
 
     <Fact>
     Public Sub J15_CopyImagePutsVisibleAreaOrFullExtentOnTheClipboardAndWarnsWithoutSelection()
-        Using host As New Host(Sub() Host.NewUnit(Of Pipe)(100, 100))
+        Using host As New PfdHost(Sub() PfdHost.NewUnit(Of Pipe)(100, 100))
             Clipboard.Clear()
             ' A metafile cannot be read back from Mono's clipboard: libgdiplus cannot serialize it.
             host.Pfd.CopyImage(3)
             host.Pfd.CopyImage(2)
             Assert.True(Clipboard.ContainsImage())
-            Assert.Equal(1, Host.Answer(DialogResult.OK, Sub() host.Pfd.CopyImage(1)))
+            Assert.Equal(1, PfdHost.Answer(DialogResult.OK, Sub() host.Pfd.CopyImage(1)))
         End Using
     End Sub
 
     <Fact>
     Public Sub J16_PrintPreviewShowsTheDiagramOnALandscapePage()
-        Using host As New Host(Sub() Host.NewUnit(Of Pipe)(100, 100))
+        Using host As New PfdHost(Sub() PfdHost.NewUnit(Of Pipe)(100, 100))
             Dim pages As Integer = 0
             AddHandler host.Pfd.UltraPrintDocument1.PrintPage, Sub(s, e) pages += 1
-            Host.Answer(DialogResult.Cancel, Sub() host.Pfd.PrintPreview(0, "Pressure", "bar"))
+            PfdHost.Answer(DialogResult.Cancel, Sub() host.Pfd.PrintPreview(0, "Pressure", "bar"))
             Assert.True(host.Pfd.UltraPrintDocument1.DefaultPageSettings.Landscape)
             Assert.True(pages > 0)
         End Using
@@ -353,8 +353,8 @@ Public Class JobTests
     <Fact>
     Public Sub J17_LabelsShowChosenVariableInPreferredUnitsAndNaWhereUnknown()
         Dim pipe As Pipe = Nothing
-        Using host As New Host(Sub()
-                                   pipe = Host.NewUnit(Of Pipe)(100, 100)
+        Using host As New PfdHost(Sub()
+                                   pipe = PfdHost.NewUnit(Of Pipe)(100, 100)
                                    pipe.ResObj.Pressure(0).Value = 250000
                                End Sub)
             Dim unitText = XmlUtility.GetUnitString(FlarenetApplication.Instance.GetPreferences().Units, "Pressure")
@@ -373,7 +373,7 @@ Public Class JobTests
     <Fact>
     Public Sub J18_PreferencesApplyLabelFontColourAndWireFrameIcons()
         Dim pipe As Pipe = Nothing
-        Using host As New Host(Sub() pipe = Host.NewUnit(Of Pipe)(100, 100))
+        Using host As New PfdHost(Sub() pipe = PfdHost.NewUnit(Of Pipe)(100, 100))
             Dim plainIcon = host.NodeOf(pipe).ImageIndex
             Dim prefs = FlarenetApplication.Instance.GetPreferences()
             prefs.PfdFontSize = 14
@@ -390,7 +390,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub J19_LocateObjectIsGivenTheLiveListOfUnits()
-        Using host As New Host()
+        Using host As New PfdHost()
             Dim list = FlarenetApplication.Instance.CurrentCase.GetUnitOps()
             Dim pipe = Dropped(host, GetType(Pipe))
             Assert.Contains(pipe, list)
@@ -399,7 +399,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub J20_AnnotationIsDrawnEditedSelectedAndDeleted()
-        Using host As New Host()
+        Using host As New PfdHost()
             Dim note As New Annotation With {.Text = "First", .Alignment = Common.en_Alignement.Right}
             Common.CurrentNodeLocation = New PointF(200, 150)
             FlarenetApplication.Instance.CurrentCase.AnnoManager.AddAnnotation(note)
@@ -421,7 +421,7 @@ Public Class JobTests
     <Fact>
     Public Sub J21_ViewFollowsRenamesRemovalsPlacementAndIgnore()
         Dim valve As ControlValve = Nothing
-        Using host As New Host(Sub() valve = Host.NewUnit(Of ControlValve)(100, 100))
+        Using host As New PfdHost(Sub() valve = PfdHost.NewUnit(Of ControlValve)(100, 100))
             valve.Name = "PSV-7"
             host.Pfd.UpdateNodeForUnitOperation(valve, Nothing)
             Assert.Equal("PSV-7", host.Manager.FindLabel(host.NodeOf(valve)).Text)
@@ -433,13 +433,13 @@ Public Class JobTests
             host.Pfd.ResetValuesOnXYAxis()
             Dim node = host.Pfd.DrawUnitOperation(valve, False)
             Assert.Equal(100, node.Location.X)
-            Assert.Equal(100, host.Pfd.DrawUnitOperation(Host.NewUnit(Of Tee)(0, 0), False).Location.X - 100)
+            Assert.Equal(100, host.Pfd.DrawUnitOperation(PfdHost.NewUnit(Of Tee)(0, 0), False).Location.X - 100)
         End Using
     End Sub
 
     <Fact>
     Public Sub J22_ImportedSourceIsNamedPlacedAndRemoved()
-        Using host As New Host()
+        Using host As New PfdHost()
             host.Pfd.ResetValuesOnXYAxis()
             host.Pfd.AddSourceFromImportSource("PSV-101", New DragItem(GetType(ReliefValve), Nothing))
             Dim source = FlarenetApplication.Instance.GetUnitOps().Single()
@@ -454,7 +454,7 @@ Public Class JobTests
     <Fact>
     Public Sub J23_ContextMenuFollowsSelectionAndSolver()
         Dim pipe As Pipe = Nothing
-        Using host As New Host(Sub() pipe = Host.NewUnit(Of Pipe)(100, 100))
+        Using host As New PfdHost(Sub() pipe = PfdHost.NewUnit(Of Pipe)(100, 100))
             Dim opening = Sub() host.Handler("ContextMenuStrip1_Opening", host.Pfd.ContextMenuStrip1, New ComponentModel.CancelEventArgs())
             opening()
             Assert.False(host.Pfd.CutToolStripMenuItem.Enabled)

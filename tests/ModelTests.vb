@@ -9,7 +9,7 @@ Public Class ModelTests
 
     <Fact>
     Public Sub AConnectionIsKeptAndRemovedAtBothEnds()
-        Dim pipe = Host.NewUnit(Of Pipe)(0, 0), tee = Host.NewUnit(Of Tee)(0, 0), tip = Host.NewUnit(Of FlareTip)(0, 0)
+        Dim pipe = PfdHost.NewUnit(Of Pipe)(0, 0), tee = PfdHost.NewUnit(Of Tee)(0, 0), tip = PfdHost.NewUnit(Of FlareTip)(0, 0)
         pipe.AddConnection(ConnectionPosition.Right, New ConnectionInfo(ConnectionPosition.ChildRight, tee))
         Assert.Equal(ConnectionPosition.Right, tee.GetConnectionInfoByPosition(ConnectionPosition.ChildRight).Position)
         Assert.Same(pipe, tee.GetConnectionInfoByPosition(ConnectionPosition.ChildRight).ParentUnitOperation)
@@ -55,7 +55,7 @@ Public Class ModelTests
 
     <Fact>
     Public Sub ViolationAndWarningFollowTheSourcePressures()
-        Dim valve = Host.NewUnit(Of ReliefValve)(0, 0)
+        Dim valve = PfdHost.NewUnit(Of ReliefValve)(0, 0)
         Assert.False(valve.Violation() OrElse valve.Warning())
         valve.SrcData.PresAllow.Value = 201325
         valve.SrcData.PresCalc.Value = 151325

@@ -30,7 +30,7 @@ Public Class RuleTests
     <Fact>
     Public Sub PinsSitWhereTheTurnedAndMirroredIconPutsThem()
         Dim separator As HorizontalSeparator = Nothing
-        Using host As New Host(Sub() separator = Host.NewUnit(Of HorizontalSeparator)(100, 200))
+        Using host As New PfdHost(Sub() separator = PfdHost.NewUnit(Of HorizontalSeparator)(100, 200))
             Dim node = host.NodeOf(separator)
             Dim pin = host.Pin(separator, ConnectionPosition.Left)
             Dim centre As New PointF(130, 230)
@@ -51,9 +51,9 @@ Public Class RuleTests
     <Fact>
     Public Sub LabelsShowNaForUnknownValuesAndSourcesWithoutTheirConnection()
         Dim pipe As Pipe = Nothing, valve As ReliefValve = Nothing
-        Using host As New Host(Sub()
-                                   pipe = Host.NewUnit(Of Pipe)(100, 100)
-                                   valve = Host.NewUnit(Of ReliefValve)(300, 100)
+        Using host As New PfdHost(Sub()
+                                   pipe = PfdHost.NewUnit(Of Pipe)(100, 100)
+                                   valve = PfdHost.NewUnit(Of ReliefValve)(300, 100)
                                    pipe.ResObj.MachNo(1).Value = 0.5
                                End Sub)
             host.Pfd.RefreshTextForUnitOperationByLabel(New ObservableCollection(Of String)({"None", "Temperature", "Mach Number", "Mol.Wt."}))
@@ -65,7 +65,7 @@ Public Class RuleTests
     <Fact>
     Public Sub LabelColourFollowsViolationAndWarning()
         Dim pipe As Pipe = Nothing
-        Using host As New Host(Sub() pipe = Host.NewUnit(Of Pipe)(100, 100))
+        Using host As New PfdHost(Sub() pipe = PfdHost.NewUnit(Of Pipe)(100, 100))
             Dim label = host.Manager.FindLabel(host.NodeOf(pipe))
             Dim colours As New List(Of Color)
             For Each mach In {0.2, 0.8, 1.2}
@@ -80,9 +80,9 @@ Public Class RuleTests
     <Fact>
     Public Sub PasteKeepsOffsetsFromTheFirstUnitAndShiftsTheSetOffNegativePositions()
         Dim first As Pipe = Nothing, second As FlareTip = Nothing
-        Using host As New Host(Sub()
-                                   first = Host.NewUnit(Of Pipe)(100, 100)
-                                   second = Host.NewUnit(Of FlareTip)(20, 50)
+        Using host As New PfdHost(Sub()
+                                   first = PfdHost.NewUnit(Of Pipe)(100, 100)
+                                   second = PfdHost.NewUnit(Of FlareTip)(20, 50)
                                End Sub)
             host.Flow.SelectedItem = host.NodeOf(first)
             host.NodeOf(second).Selected = True
@@ -97,7 +97,7 @@ Public Class RuleTests
     ''' <summary>
     ''' Prints the tiles of an image through PrintPage, as the preview does, and counts the pages.
     ''' </summary>
-    Private Shared Function TilesPrinted(host As Host, image As Image) As Integer
+    Private Shared Function TilesPrinted(host As PfdHost, image As Image) As Integer
         Dim field = Sub(name As String, value As Object) GetType(PFDMainForm).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(host.Pfd, value)
         field("m_ImageToPrint", image)
         field("m_PrintAllTiled", True)
@@ -117,7 +117,7 @@ Public Class RuleTests
 
     <Fact>
     Public Sub TiledPrintingCountsPagesByRoundingUpRowsAndColumns()
-        Using host As New Host()
+        Using host As New PfdHost()
             Assert.Equal(2 * 3, TilesPrinted(host, New Bitmap(1500, 900)))
             Assert.Equal(1 * 2, TilesPrinted(host, New Bitmap(1380, 800)))
         End Using
@@ -125,7 +125,7 @@ Public Class RuleTests
 
     <Fact>
     Public Sub ZoomStaysWithinItsBounds()
-        Using host As New Host()
+        Using host As New PfdHost()
             host.Pfd.ZoomTo(10)
             Assert.Equal(4, host.Flow.Zoom.X)
             host.Pfd.Zooming(False)
@@ -138,9 +138,9 @@ Public Class RuleTests
     <Fact>
     Public Sub ArrowKeyMoveBelowZeroIsRefusedForTheWholeSelection()
         Dim edge As Pipe = Nothing, inner As Pipe = Nothing
-        Using host As New Host(Sub()
-                                   edge = Host.NewUnit(Of Pipe)(0, 100)
-                                   inner = Host.NewUnit(Of Pipe)(200, 100)
+        Using host As New PfdHost(Sub()
+                                   edge = PfdHost.NewUnit(Of Pipe)(0, 100)
+                                   inner = PfdHost.NewUnit(Of Pipe)(200, 100)
                                End Sub)
             host.Flow.SelectedItem = host.NodeOf(edge)
             host.NodeOf(inner).Selected = True
@@ -155,23 +155,23 @@ Public Class RuleTests
     <Fact>
     Public Sub DynamicModeRefusesDropDeleteAndCopyWithAMessage()
         Dim pipe As Pipe = Nothing
-        Using host As New Host(Sub()
-                                   pipe = Host.NewUnit(Of Pipe)(100, 100)
+        Using host As New PfdHost(Sub()
+                                   pipe = PfdHost.NewUnit(Of Pipe)(100, 100)
                                    FlarenetApplication.Instance.CurrentCase.DynamicMode = True
                                End Sub)
             Dim data As New DataObject(New DragItem(GetType(Tee), Nothing))
-            Assert.Equal(1, Host.Answer(DialogResult.OK, Sub() host.Handler("AddFlow1_DragDrop", host.Flow, New DragEventArgs(data, 0, 0, 0, DragDropEffects.Move, DragDropEffects.Move))))
+            Assert.Equal(1, PfdHost.Answer(DialogResult.OK, Sub() host.Handler("AddFlow1_DragDrop", host.Flow, New DragEventArgs(data, 0, 0, 0, DragDropEffects.Move, DragDropEffects.Move))))
             host.Flow.SelectedItem = host.NodeOf(pipe)
-            Assert.Equal(1, Host.Answer(DialogResult.OK, Sub() host.Handler("AddFlow1_KeyUp", host.Flow, New KeyEventArgs(Keys.Delete))))
-            Assert.Equal(1, Host.Answer(DialogResult.OK, Sub() Assert.False(host.Pfd.CopyObjects())))
+            Assert.Equal(1, PfdHost.Answer(DialogResult.OK, Sub() host.Handler("AddFlow1_KeyUp", host.Flow, New KeyEventArgs(Keys.Delete))))
+            Assert.Equal(1, PfdHost.Answer(DialogResult.OK, Sub() Assert.False(host.Pfd.CopyObjects())))
             Assert.Equal({pipe}, FlarenetApplication.Instance.GetUnitOps())
         End Using
     End Sub
 
     <Fact>
     Public Sub ALinkBetweenUnitsAlreadyConnectedIsRefused()
-        Using host = Host.ValveOnPipe()
-            Dim pipe = Host.First(Of Pipe)(), valve = Host.First(Of ReliefValve)()
+        Using host = PfdHost.ValveOnPipe()
+            Dim pipe = PfdHost.First(Of Pipe)(), valve = PfdHost.First(Of ReliefValve)()
             host.Pfd.ArrangeConnect(False)
             host.Drag(host.CentreOf(host.NodeOf(pipe)), host.CentreOf(host.NodeOf(valve)))
             Assert.Equal(2, FlarenetApplication.Instance.GetUnitOps().Count)

@@ -4,7 +4,7 @@ Imports System.Reflection
 ''' Hosts a PFDMainForm in a shown form, as the start does, on a new case that the test fills
 ''' before the flowsheet loads.
 ''' </summary>
-Public NotInheritable Class Host
+Public NotInheritable Class PfdHost
     Implements IDisposable
 
     Public ReadOnly Window As New Form With {.ClientSize = New Size(800, 600)}
@@ -35,8 +35,8 @@ Public NotInheritable Class Host
     ''' A host whose case holds a relief valve at (100, 100) feeding the inlet of a pipe at
     ''' (300, 100), and what else the action adds.
     ''' </summary>
-    Public Shared Function ValveOnPipe(Optional more As Action = Nothing) As Host
-        Return New Host(Sub()
+    Public Shared Function ValveOnPipe(Optional more As Action = Nothing) As PfdHost
+        Return New PfdHost(Sub()
                             NewUnit(Of ReliefValve)(100, 100).AddConnection(ConnectionPosition.Left, New ConnectionInfo(ConnectionPosition.Left, NewUnit(Of Pipe)(300, 100)))
                             If more IsNot Nothing Then more()
                         End Sub)
