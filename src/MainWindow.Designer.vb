@@ -74,6 +74,7 @@ Partial Class MainWindow
         '
         'StatusStrip1
         '
+        Me.ZoomLabel.Text = "Ready"
         Me.StatusStrip1.Items.Add(Me.ZoomLabel)
         '
         'PFDMainForm1
