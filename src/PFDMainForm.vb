@@ -1142,15 +1142,13 @@ Partial Public Class PFDMainForm
 
     ''' <summary>
     ''' Cuts the exported image into page-sized slices and draws the slice for m_Row and m_Column.
-    ''' Each call prints one page and sets HasMorePages. The page count uses fixed 800 by 690 tiles.
-    ''' Each slice is cut at the page's content width and at availableheight minus headHeight.
+    ''' Each call prints one page and sets HasMorePages. Each slice is cut, and the pages counted,
+    ''' at the page's content width and at availableheight minus headHeight.
     ''' </summary>
     Private Sub DrwaPage(ByVal pageContentWidth As Integer, ByVal availableheight As Integer, ByVal pfdStartPointX As Integer, ByVal pfdStartPointY As Integer, ByVal headHeight As Integer, ByVal e As PrintPageEventArgs)
 
-        Const rowheight As Integer = 800
-        Const columnWidth As Integer = 690
-        Dim totalRowNum As Integer = GetIntDividedNum(m_ImageToPrint.Height, rowheight)
-        Dim totalColumnNum As Integer = GetIntDividedNum(m_ImageToPrint.Width, columnWidth)
+        Dim totalRowNum As Integer = GetIntDividedNum(m_ImageToPrint.Height, availableheight - headHeight)
+        Dim totalColumnNum As Integer = GetIntDividedNum(m_ImageToPrint.Width, pageContentWidth)
         Dim rectHeigth As Integer
         If (m_Row = totalRowNum) Then
             ' The last row and the last column only get what is left of the image. Every other

@@ -476,7 +476,8 @@ Public Class PFDManager
   End Function
 
   ''' <summary>
-  ''' Resets the label text to the plain name, dropping any result lines, then rebuilds the links.
+  ''' Resets the label text and the tooltip to the plain name, dropping any result lines, then
+  ''' rebuilds the links.
   ''' A unit with no node is passed through harmlessly because FindLabel and ConnectNode both
   ''' check IsTopNode.
   ''' </summary>
@@ -491,6 +492,7 @@ Public Class PFDManager
     If labelNode IsNot Nothing Then
       labelText = labelNode.Text
       labelNode.Text = operation.Name
+      iconNode.Tooltip = operation.Name
 
       Me.ControlColorOfLabel(operation, labelNode)
     End If

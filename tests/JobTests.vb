@@ -425,6 +425,7 @@ Public Class JobTests
             valve.Name = "PSV-7"
             host.Pfd.UpdateNodeForUnitOperation(valve, Nothing)
             Assert.Equal("PSV-7", host.Manager.FindLabel(host.NodeOf(valve)).Text)
+            Assert.Equal("PSV-7", host.NodeOf(valve).Tooltip)
             Dim icon = host.NodeOf(valve).ImageIndex
             valve.Ignore = True
             Assert.NotEqual(icon, host.NodeOf(valve).ImageIndex)

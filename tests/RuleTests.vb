@@ -95,31 +95,46 @@ Public Class RuleTests
     End Sub
 
     ''' <summary>
-    ''' Prints the tiles of an image through PrintPage, as the preview does, and counts the pages.
+    ''' Prints the tiles of an image through PrintPage, as the preview does, and counts the image's
+    ''' pixels on each page.
     ''' </summary>
-    Private Shared Function TilesPrinted(host As PfdHost, image As Image) As Integer
+    Private Shared Function TilesPrinted(host As PfdHost, image As Bitmap) As List(Of Integer)
         Dim field = Sub(name As String, value As Object) GetType(PFDMainForm).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(host.Pfd, value)
+        Using g = Graphics.FromImage(image)
+            g.Clear(Color.Lime)
+        End Using
         field("m_ImageToPrint", image)
         field("m_PrintAllTiled", True)
         field("m_Row", 1)
         field("m_Column", 0)
-        Dim pages = 0
-        Using page As New Bitmap(1100, 850), g = Graphics.FromImage(page)
-            Dim e As PrintPageEventArgs
-            Do
+        Dim pages As New List(Of Integer)
+        Dim e As PrintPageEventArgs
+        Do
+            Using page As New Bitmap(1100, 850), g = Graphics.FromImage(page)
                 e = New PrintPageEventArgs(g, New Rectangle(100, 100, 900, 650), New Rectangle(0, 0, 1100, 850), New PageSettings())
                 host.Handler("UltraPrintDocument1_PrintPage", host.Pfd.UltraPrintDocument1, e)
-                pages += 1
-            Loop While e.HasMorePages AndAlso pages < 100
-        End Using
+                Dim data = page.LockBits(New Rectangle(Point.Empty, page.Size), Imaging.ImageLockMode.ReadOnly, Imaging.PixelFormat.Format32bppArgb)
+                Dim pixels(page.Width * page.Height - 1) As Integer
+                Runtime.InteropServices.Marshal.Copy(data.Scan0, pixels, 0, pixels.Length)
+                page.UnlockBits(data)
+                pages.Add(pixels.Count(Function(p) p = Color.Lime.ToArgb()))
+            End Using
+        Loop While e.HasMorePages AndAlso pages.Count < 100
         Return pages
     End Function
 
+    ''' <summary>
+    ''' On a letter landscape page the slices are 900 by 515: 2 by 2 pages, or 1 by 4.
+    ''' </summary>
     <Fact>
-    Public Sub TiledPrintingCountsPagesByRoundingUpRowsAndColumns()
+    Public Sub TiledPrintingCutsTheImageIntoRowsAndColumnsOfSlicesEachOnAPage()
         Using host As New PfdHost()
-            Assert.Equal(2 * 3, TilesPrinted(host, New Bitmap(1500, 900)))
-            Assert.Equal(1 * 2, TilesPrinted(host, New Bitmap(1380, 800)))
+            For Each image In {New Bitmap(1500, 900), New Bitmap(785, 1600)}
+                Dim pages = TilesPrinted(host, image)
+                Assert.Equal(4, pages.Count)
+                Assert.DoesNotContain(0, pages)
+                Assert.Equal(image.Width * image.Height, pages.Sum())
+            Next
         End Using
     End Sub
 
