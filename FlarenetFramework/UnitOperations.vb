@@ -65,7 +65,8 @@ End Class
 
 ''' <summary>
 ''' A source of flow into the network. Its data lives in each scenario; SrcData is the current
-''' scenario's, and Ignore follows its Ignored flag.
+''' scenario's, and Ignore follows its Ignored flag. A source with no data in the current scenario
+''' (a cut one) reads as not ignored, and setting its Ignore then changes nothing.
 ''' </summary>
 Public Class SourceBase
     Inherits UnitOperationBase
@@ -78,10 +79,10 @@ Public Class SourceBase
 
     Public Overrides Property Ignore As Boolean
         Get
-            Return SrcData.Ignored
+            Return SrcData IsNot Nothing AndAlso SrcData.Ignored
         End Get
         Set(value As Boolean)
-            SrcData.Ignored = value
+            If SrcData IsNot Nothing Then SrcData.Ignored = value
         End Set
     End Property
 

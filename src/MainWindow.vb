@@ -16,6 +16,8 @@ Public Class MainWindow
 
     Public Sub New()
         InitializeComponent()
+        ' The manager reports a restored zoom before this handler is attached.
+        PFDMainForm1_PFDZoomFactorChanged(PFDMainForm1.m_PFDManager.ZoomFactor)
         For Each unitType In m_ToolboxTypes
             Dim button As New ToolStripButton(unitType.Name, ToolboxImage(unitType)) With {.Tag = unitType}
             AddHandler button.MouseDown, AddressOf ToolboxButton_MouseDown
@@ -33,21 +35,25 @@ Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' The plainest editor: a property grid on the objects, with OK and Cancel. True on OK.
+    ''' The plainest editor: a property grid on the objects, with OK, and Cancel where the caller
+    ''' undoes the edit. The grid changes the objects as the user edits. True on OK.
     ''' </summary>
-    Private Function ShowPropertyDialog(ByVal title As String, ByVal objects As Object()) As Boolean
+    Private Function ShowPropertyDialog(ByVal title As String, ByVal objects As Object(), Optional ByVal canCancel As Boolean = False) As Boolean
         Using dialog As New Form With {.Text = title, .Size = New Size(400, 500), .StartPosition = FormStartPosition.CenterParent}
             Dim okButton As New Button With {.Text = "OK", .DialogResult = DialogResult.OK, .Dock = DockStyle.Bottom}
-            Dim cancelButton As New Button With {.Text = "Cancel", .DialogResult = DialogResult.Cancel, .Dock = DockStyle.Bottom}
-            dialog.Controls.AddRange({New PropertyGrid With {.Dock = DockStyle.Fill, .SelectedObjects = objects}, okButton, cancelButton})
+            dialog.Controls.AddRange({New PropertyGrid With {.Dock = DockStyle.Fill, .SelectedObjects = objects}, okButton})
             dialog.AcceptButton = okButton
-            dialog.CancelButton = cancelButton
+            If canCancel Then
+                Dim cancelButton As New Button With {.Text = "Cancel", .DialogResult = DialogResult.Cancel, .Dock = DockStyle.Bottom}
+                dialog.Controls.Add(cancelButton)
+                dialog.CancelButton = cancelButton
+            End If
             Return dialog.ShowDialog(Me) = DialogResult.OK
         End Using
     End Function
 
-    Private Function ShowUnitEditor(ByVal nodes As List(Of UnitOperationBase)) As Boolean
-        Dim result As Boolean = ShowPropertyDialog(nodes(0).GetType().Name, nodes.ToArray())
+    Private Function ShowUnitEditor(ByVal nodes As List(Of UnitOperationBase), Optional ByVal canCancel As Boolean = False) As Boolean
+        Dim result As Boolean = ShowPropertyDialog(nodes(0).GetType().Name, nodes.ToArray(), canCancel)
         For Each uo In nodes
             PFDMainForm1.UpdateNodeForUnitOperation(uo, Nothing)
         Next
@@ -60,15 +66,18 @@ Public Class MainWindow
     End Sub
 
     Private Sub PFDMainForm1_UnitOperationDraggedIn(nodes As List(Of UnitOperationBase), ByRef result As Boolean) Handles PFDMainForm1.UnitOperationDraggedIn
-        result = ShowUnitEditor(nodes)
+        result = ShowUnitEditor(nodes, True)
     End Sub
 
     Private Sub PFDMainForm1_PFDZoomFactorChanged(newZoomFactor As Double) Handles PFDMainForm1.PFDZoomFactorChanged
         ZoomLabel.Text = String.Format("Zoom {0:P0}", newZoomFactor)
+        DragZoomItem.Checked = PFDMainForm1.AddFlow1.MouseAction = Lassalle.Flow.MouseAction.Zoom
     End Sub
 
     Private Sub PFDMainForm1_PanModeChanged(panMode As Boolean) Handles PFDMainForm1.PanModeChanged
         PanItem.Checked = panMode
+        ' A click that leaves pan mode leaves the control panning; an armed drag zoom stays.
+        If Not panMode AndAlso PFDMainForm1.AddFlow1.MouseAction = Lassalle.Flow.MouseAction.Pan Then PFDMainForm1.PanModeClick(False)
     End Sub
 
     ''' <summary>
@@ -92,6 +101,7 @@ Public Class MainWindow
 
     Private Sub RefreshLabels()
         If m_LabelVariable = PFDMainForm1.m_PFDManager.m_unitArray(0) Then
+            PFDMainForm1.RefreshTextForUnitOperationByLabel(New ObservableCollection(Of String)())
             PFDMainForm1.RefreshTextForUnitOperationWithoutLabel()
         Else
             PFDMainForm1.RefreshTextForUnitOperationByLabel(New ObservableCollection(Of String)({m_LabelVariable}))
@@ -126,10 +136,12 @@ Public Class MainWindow
     End Sub
 
     Private Sub ImportSourceItem_Click(sender As Object, e As EventArgs) Handles ImportSourceItem.Click
-        Dim sourceName As String = InputBox("Source name:", ImportSourceItem.Text)
-        If sourceName <> "" Then
+        Dim sourceNames As String = InputBox("Source names, separated by commas:", ImportSourceItem.Text)
+        If sourceNames <> "" Then
             PFDMainForm1.ResetValuesOnXYAxis()
-            PFDMainForm1.AddSourceFromImportSource(sourceName, New DragItem(GetType(ReliefValve), ToolboxImage(GetType(ReliefValve))))
+            For Each sourceName In sourceNames.Split(","c)
+                PFDMainForm1.AddSourceFromImportSource(sourceName.Trim(), New DragItem(GetType(ReliefValve), ToolboxImage(GetType(ReliefValve))))
+            Next
         End If
     End Sub
 
@@ -141,10 +153,9 @@ Public Class MainWindow
     End Sub
 
     Private Sub PreferencesItem_Click(sender As Object, e As EventArgs) Handles PreferencesItem.Click
-        If ShowPropertyDialog(PreferencesItem.Text, {FlarenetApplication.Instance.GetPreferences()}) Then
-            PFDMainForm1.RefreshPFDFromPreferences(FlarenetApplication.Instance.GetPreferences())
-            PFDMainForm1_DisplayLabelTypeChanged()
-        End If
+        ShowPropertyDialog(PreferencesItem.Text, {FlarenetApplication.Instance.GetPreferences()})
+        PFDMainForm1.RefreshPFDFromPreferences(FlarenetApplication.Instance.GetPreferences())
+        PFDMainForm1_DisplayLabelTypeChanged()
     End Sub
 
     Private Sub DocumentationItem_Click(sender As Object, e As EventArgs) Handles DocumentationItem.Click
@@ -168,8 +179,8 @@ Public Class MainWindow
     End Sub
 
     Private Sub DragZoomItem_Click(sender As Object, e As EventArgs) Handles DragZoomItem.Click
-        DragZoomItem.Checked = Not DragZoomItem.Checked
         PFDMainForm1.DragZoomClick()
+        DragZoomItem.Checked = PFDMainForm1.AddFlow1.MouseAction = Lassalle.Flow.MouseAction.Zoom
     End Sub
 
     Private Sub PanItem_Click(sender As Object, e As EventArgs) Handles PanItem.Click

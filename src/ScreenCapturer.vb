@@ -1,5 +1,5 @@
 ''' <summary>
-''' Captures what a window shows on the screen.
+''' Captures what a control draws.
 ''' </summary>
 Public NotInheritable Class ScreenCapturer
 
@@ -7,15 +7,13 @@ Public NotInheritable Class ScreenCapturer
     End Sub
 
     ''' <summary>
-    ''' Copies the top-left width by height pixels of the control behind the handle from the
-    ''' screen, so the visible area is captured as it is drawn, zoom and scroll included.
+    ''' Draws the top-left width by height pixels of the control behind the handle into a bitmap,
+    ''' so the visible area is captured as it is drawn, zoom and scroll included, and nothing that
+    ''' covers it on the screen (an open menu) is.
     ''' </summary>
     Public Shared Function Capture(ByVal handle As IntPtr, ByVal width As Integer, ByVal height As Integer) As Image
-        Dim origin As Point = Control.FromHandle(handle).PointToScreen(Point.Empty)
         Dim capturedImage As New Bitmap(width, height)
-        Using g As Graphics = Graphics.FromImage(capturedImage)
-            g.CopyFromScreen(origin, Point.Empty, New Size(width, height))
-        End Using
+        Control.FromHandle(handle).DrawToBitmap(capturedImage, New Rectangle(0, 0, width, height))
         Return capturedImage
     End Function
 

@@ -1,4 +1,3 @@
-Imports System.Collections.ObjectModel
 Imports System.Drawing.Printing
 Imports PFD
 
@@ -162,6 +161,8 @@ Public Class JobTests
             host.Pfd.CutToolStripMenuItem.PerformClick()
             Assert.DoesNotContain(valve, FlarenetApplication.Instance.GetUnitOps())
             Assert.Null(host.NodeOf(valve))
+            Assert.True(host.Pfd.PasteObjects(New Point(10, 500)))
+            Assert.Equal(12, FlarenetApplication.Instance.GetUnitOps().OfType(Of ReliefValve)().Last().SrcData.MassFlow.Value)
         End Using
     End Sub
 
@@ -238,21 +239,26 @@ Public Class JobTests
 
     <Fact>
     Public Sub J10_ZoomIsReportedStoredInTheCaseAndRestoredByANewView()
-        Using host As New PfdHost(Sub() PfdHost.NewUnit(Of Pipe)(700, 500))
+        Using host As New PfdHost(Sub() PfdHost.NewUnit(Of Pipe)(700, 500), True)
             Dim reported As New List(Of Double)
             AddHandler host.Pfd.PFDZoomFactorChanged, Sub(z) reported.Add(z)
             host.Handler("AddFlow1_KeyDown", host.Flow, New KeyEventArgs(Keys.Control Or Keys.Add))
             Assert.Equal(1.2F, CSng(reported.Single()))
             Assert.Equal({1.2F, 1.2F}, FlarenetApplication.Instance.CurrentCase.Zooming)
             Assert.Equal(1.2F, CSng(New PFDManager(New AddFlow()).ZoomFactor))
+            Using restored As New MainWindow()
+                Assert.Equal(String.Format("Zoom {0:P0}", 1.2F), restored.ZoomLabel.Text)
+            End Using
 
             host.Pfd.ZoomAllClick()
             Assert.False(host.Flow.HorizontalScroll.Visible OrElse host.Flow.VerticalScroll.Visible)
             Assert.True(host.Flow.Zoom.X < 1.2)
 
             Dim fitted = host.Flow.Zoom.X
-            host.Pfd.DragZoomClick()
+            host.Start.DragZoomItem.PerformClick()
+            Assert.True(host.Start.DragZoomItem.Checked)
             host.Drag(New Point(0, 0), New Point(100, 75))
+            Assert.False(host.Start.DragZoomItem.Checked)
             Assert.Equal(CSng(reported.Last()), host.Flow.Zoom.X)
             Assert.True(host.Flow.Zoom.X > fitted)
         End Using
@@ -261,15 +267,18 @@ Public Class JobTests
     <Fact>
     Public Sub J11_PanScrollsOnEmptyCanvasAndAClickOnOneItemLeavesPanMode()
         Dim pipe As Pipe = Nothing
-        Using host As New PfdHost(Sub() pipe = PfdHost.NewUnit(Of Pipe)(700, 500))
+        Using host As New PfdHost(Sub() pipe = PfdHost.NewUnit(Of Pipe)(700, 500), True)
             host.Pfd.ZoomTo(3)
-            host.Pfd.PanModeClick(True)
+            host.Start.PanItem.PerformClick()
             host.Drag(New Point(300, 300), New Point(200, 250))
             Assert.Equal(New Point(100, 50), host.Flow.ScrollPosition)
             Dim panModes As New List(Of Boolean)
             AddHandler host.Pfd.PanModeChanged, Sub(p) panModes.Add(p)
             PfdHost.Raise(host.Flow, "MouseDown", PfdHost.Mouse(host.CentreOf(host.NodeOf(pipe))))
             Assert.Equal({False}, panModes)
+            Assert.False(host.Start.PanItem.Checked OrElse host.Flow.MouseAction = MouseAction.Pan)
+            host.Start.DragZoomItem.PerformClick()
+            Assert.Equal(MouseAction.Zoom, host.Flow.MouseAction)
         End Using
     End Sub
 
@@ -335,6 +344,13 @@ Public Class JobTests
             host.Pfd.CopyImage(3)
             host.Pfd.CopyImage(2)
             Assert.True(Clipboard.ContainsImage())
+            ' Mono's clipboard gives no image back: the visible area it was given is the diagram
+            ' alone, not what covers it on the screen.
+            Using cover As New Form With {.BackColor = Color.Red, .FormBorderStyle = FormBorderStyle.None, .StartPosition = FormStartPosition.Manual, .Location = host.Flow.PointToScreen(Point.Empty), .Size = New Size(100, 100)}
+                cover.Show()
+                Application.DoEvents()
+                Assert.Equal(host.Flow.BackColor.ToArgb(), CType(ScreenCapturer.Capture(host.Flow.Handle, 100, 100), Bitmap).GetPixel(50, 50).ToArgb())
+            End Using
             Assert.Equal(1, PfdHost.Answer(DialogResult.OK, Sub() host.Pfd.CopyImage(1)))
         End Using
     End Sub
@@ -356,17 +372,17 @@ Public Class JobTests
         Using host As New PfdHost(Sub()
                                    pipe = PfdHost.NewUnit(Of Pipe)(100, 100)
                                    pipe.ResObj.Pressure(0).Value = 250000
-                               End Sub)
+                               End Sub, True)
             Dim unitText = XmlUtility.GetUnitString(FlarenetApplication.Instance.GetPreferences().Units, "Pressure")
             Assert.Equal("Pressure(" & unitText & ")", host.Pfd.GetTextLabelWithUnit("Pressure"))
             Assert.Equal(unitText, host.Pfd.GetUnitStringByLabelName("Pressure"))
-            host.Pfd.RefreshTextForUnitOperationByLabel(New ObservableCollection(Of String)({"Pressure"}))
+            host.Start.LabelCombo.SelectedIndex = Array.IndexOf(host.Manager.m_unitArray, "Pressure")
             Dim shown = pipe.ResObj.Pressure(0).GetValue(FlarenetApplication.Instance.GetPreferences().Units).ToString(XmlUtility.GetFormat("Result", "PresProp"))
             Assert.Equal(pipe.Name & vbCrLf & shown & " / n/a", host.Manager.FindLabel(host.NodeOf(pipe)).Text)
             Assert.Equal(pipe.Name & vbCrLf & "Pressure" & vbCrLf & shown & " / n/a", host.NodeOf(pipe).Tooltip)
-            host.Pfd.RefreshTextForUnitOperationWithoutLabel()
-            host.Pfd.RefreshPFDFromPreferences(FlarenetApplication.Instance.GetPreferences())
+            host.Start.LabelCombo.SelectedIndex = 0
             Assert.Equal(pipe.Name, host.Manager.FindLabel(host.NodeOf(pipe)).Text)
+            Assert.Equal(pipe.Name, host.NodeOf(pipe).Tooltip)
         End Using
     End Sub
 
@@ -416,6 +432,10 @@ Public Class JobTests
             Assert.Empty(FlarenetApplication.Instance.CurrentCase.AnnoManager.Annotations)
             Assert.Null(host.NodeOf(note))
         End Using
+        ' In an English culture the editor parses the shown alignment as a member name.
+        For Each name In [Enum].GetNames(GetType(Common.en_Alignement)).Skip(1)
+            Assert.Equal(name, FnetResources.ResourceHelper.GetString("Content_" & name))
+        Next
     End Sub
 
     <Fact>
@@ -439,16 +459,18 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J22_ImportedSourceIsNamedPlacedAndRemoved()
-        Using host As New PfdHost()
-            host.Pfd.ResetValuesOnXYAxis()
-            host.Pfd.AddSourceFromImportSource("PSV-101", New DragItem(GetType(ReliefValve), Nothing))
-            Dim source = FlarenetApplication.Instance.GetUnitOps().Single()
-            Assert.Equal("PSV-101", source.Name)
-            Assert.Equal(100, host.NodeOf(source).Location.X)
-            host.Pfd.DeleteSourceFromImportSource(source)
-            Assert.Empty(FlarenetApplication.Instance.GetUnitOps())
-            Assert.Null(host.NodeOf(source))
+    Public Sub J22_ImportedSourcesAreNamedPlacedInARowAndRemoved()
+        Using host As New PfdHost(asStart:=True)
+            PfdHost.Answer(Sub(dialog)
+                            dialog.Controls.OfType(Of TextBox)().Single().Text = "PSV-101, PSV-102"
+                            dialog.AcceptButton.PerformClick()
+                        End Sub, Sub() host.Start.ImportSourceItem.PerformClick())
+            Dim sources = FlarenetApplication.Instance.GetUnitOps().ToList()
+            Assert.Equal({"PSV-101", "PSV-102"}, sources.Select(Function(source) source.Name))
+            Assert.Equal({100.0F, 200.0F}, sources.Select(Function(source) host.NodeOf(source).Location.X))
+            host.Pfd.DeleteSourceFromImportSource(sources(0))
+            Assert.Equal({sources(1)}, FlarenetApplication.Instance.GetUnitOps())
+            Assert.Null(host.NodeOf(sources(0)))
         End Using
     End Sub
 

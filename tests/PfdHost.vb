@@ -2,22 +2,35 @@ Imports System.Reflection
 
 ''' <summary>
 ''' Hosts a PFDMainForm in a shown form, as the start does, on a new case that the test fills
-''' before the flowsheet loads.
+''' before the flowsheet loads. With asStart the form is the start's MainWindow, which answers
+''' the flowsheet's events with its editors.
 ''' </summary>
 Public NotInheritable Class PfdHost
     Implements IDisposable
 
-    Public ReadOnly Window As New Form With {.ClientSize = New Size(800, 600)}
+    Public ReadOnly Window As Form
     Public ReadOnly Pfd As PFDMainForm
 
-    Public Sub New(Optional fill As Action = Nothing)
+    Public Sub New(Optional fill As Action = Nothing, Optional asStart As Boolean = False)
         FlarenetApplication.Instance.CurrentCase = New FlarenetCase()
         If fill IsNot Nothing Then fill()
-        Pfd = New PFDMainForm With {.Dock = DockStyle.Fill}
-        Window.Controls.Add(Pfd)
+        If asStart Then
+            Window = New MainWindow()
+            Pfd = Start.PFDMainForm1
+        Else
+            Window = New Form With {.ClientSize = New Size(800, 600)}
+            Pfd = New PFDMainForm With {.Dock = DockStyle.Fill}
+            Window.Controls.Add(Pfd)
+        End If
         Window.Show()
         Application.DoEvents()
     End Sub
+
+    Public ReadOnly Property Start As MainWindow
+        Get
+            Return CType(Window, MainWindow)
+        End Get
+    End Property
 
     Public ReadOnly Property Flow As AddFlow
         Get
