@@ -233,6 +233,16 @@ Public Class JobTests
             Assert.Equal(2, opened.Count)
             Assert.Equal({units(0)}, opened(0))
             Assert.Equal({units(0), units(1)}, opened(1))
+            ' A click and a Shift+click choose the two pipes (Shift held as Mono's X11 keyboard holds it).
+            Dim swf = GetType(Control).Assembly, flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Static
+            Dim keyState = CType(swf.GetType("System.Windows.Forms.X11Keyboard").GetField("key_state_table", flags).GetValue(swf.GetType("System.Windows.Forms.XplatUIX11").GetField("Keyboard", flags).GetValue(Nothing)), Byte())
+            host.Flow.SelectedItem = Nothing
+            host.Click(host.NodeOf(units(0)))
+            keyState(Keys.ShiftKey) = &H80
+            host.Click(host.NodeOf(units(1)))
+            keyState(Keys.ShiftKey) = 0
+            PfdHost.Raise(host.Flow, "DoubleClick", EventArgs.Empty)
+            Assert.Equal({units(0), units(1)}, opened.Last())
         End Using
     End Sub
 

@@ -346,8 +346,8 @@ Namespace Lassalle.Flow
 #Region "Mouse"
         ''' <summary>
         ''' The selection changes before MouseDown (and so MouseClick) reaches the handlers: a click
-        ''' selects the top-most selectable item alone, Ctrl adds it, and empty canvas clears the
-        ''' selection. Not under MouseAction.Zoom.
+        ''' selects the top-most selectable item alone, Ctrl or Shift adds it, and empty canvas clears
+        ''' the selection. Not under MouseAction.Zoom.
         ''' </summary>
         Protected Overrides Sub OnMouseDown(e As MouseEventArgs)
             Focus()
@@ -361,7 +361,7 @@ Namespace Lassalle.Flow
                 m_LinkOrg = If(Editing AndAlso Not CanMoveNode, TryCast(HitTest(pt, Function(i) TypeOf i Is Node AndAlso DirectCast(i, Node).OutLinkable), Node), Nothing)
                 If MouseAction <> MouseAction.Zoom Then
                     Dim hit = HitTest(pt, Function(i) i.Selectable)
-                    Dim addTo = (ModifierKeys And Keys.Control) = Keys.Control
+                    Dim addTo = (ModifierKeys And (Keys.Control Or Keys.Shift)) <> Keys.None
                     If hit Is Nothing Then
                         If Not addTo Then SelectedItem = Nothing
                     ElseIf addTo Then
