@@ -577,7 +577,7 @@ Namespace Lassalle.Flow
 
         Private Shared Function TextFormat(a As Alignment) As StringFormat
             Dim name = a.ToString()
-            Dim f As New StringFormat(StringFormatFlags.NoWrap)
+            Dim f As New StringFormat(StringFormatFlags.NoWrap Or StringFormatFlags.NoClip)
             f.Alignment = If(name.StartsWith("Left"), StringAlignment.Near, If(name.StartsWith("Right"), StringAlignment.Far, StringAlignment.Center))
             f.LineAlignment = If(name.EndsWith("TOP"), StringAlignment.Near, If(name.EndsWith("BOTTOM"), StringAlignment.Far, StringAlignment.Center))
             Return f
