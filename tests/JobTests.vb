@@ -265,6 +265,11 @@ Public Class JobTests
             host.Drag(New Point(0, 0), New Point(100, 75))
             Assert.Equal(CSng(reported.Last()), host.Flow.Zoom.X)
             Assert.True(host.Flow.Zoom.X > fitted)
+            For Each corner In {10, 20} ' two small rectangles zoom no further than the largest zoom
+                host.Pfd.DragZoomClick()
+                host.Drag(New Point(corner, corner), New Point(corner + 20, corner + 20))
+            Next
+            Assert.Equal(CSng(PFDMainForm.ZoomMaximum), host.Flow.Zoom.X, 3)
         End Using
     End Sub
 

@@ -433,9 +433,9 @@ Namespace Lassalle.Flow
         End Sub
 
         ''' <summary>
-        ''' Ends a drag before MouseUp reaches the handlers: a zoom rectangle sets Zoom and scrolls
-        ''' to it, a link drag raises BeforeAddLink and adds the link unless cancelled, and a move
-        ''' raises AfterMove.
+        ''' Ends a drag before MouseUp reaches the handlers: a zoom rectangle sets Zoom (at most 4,
+        ''' the PFD's largest) and scrolls to it, a link drag raises BeforeAddLink and adds the link
+        ''' unless cancelled, and a move raises AfterMove.
         ''' </summary>
         Protected Overrides Sub OnMouseUp(e As MouseEventArgs)
             If m_Pressed AndAlso e.Button = MouseButtons.Left Then
@@ -444,7 +444,7 @@ Namespace Lassalle.Flow
                     Dim r = DragRectangle(e.Location)
                     If r.Width > 4 AndAlso r.Height > 4 Then
                         Dim corner = PointToAddFlow(r.Location)
-                        Dim f = Math.Min(m_View.Width / r.Width, m_View.Height / r.Height)
+                        Dim f = Math.Min(Math.Min(m_View.Width / r.Width, m_View.Height / r.Height), 4 / m_Zoom.X)
                         Zoom = New Zoom(m_Zoom.X * f, m_Zoom.Y * f)
                         ScrollPosition = New Point(CInt(corner.X * m_Zoom.X), CInt(corner.Y * m_Zoom.Y))
                     End If
