@@ -362,6 +362,17 @@ Public Class JobTests
             PfdHost.Answer(DialogResult.Cancel, Sub() host.Pfd.PrintPreview(0, "Pressure", "bar"))
             Assert.True(host.Pfd.UltraPrintDocument1.DefaultPageSettings.Landscape)
             Assert.True(pages > 0)
+            ' A second preview shows its page.
+            Dim white = False
+            PfdHost.Answer(Sub(f)
+                               Dim view = CType(f, PrintPreviewDialog).PrintPreviewControl
+                               Using shot As New Bitmap(view.Width, view.Height)
+                                   view.DrawToBitmap(shot, view.ClientRectangle)
+                                   white = Enumerable.Range(0, view.Width * view.Height).Any(Function(i) shot.GetPixel(i Mod view.Width, i \ view.Width).ToArgb() = Color.White.ToArgb())
+                               End Using
+                               f.DialogResult = DialogResult.Cancel
+                           End Sub, Sub() host.Pfd.PrintPreview(0, "Pressure", "bar"))
+            Assert.True(white)
         End Using
     End Sub
 

@@ -41,6 +41,9 @@ Namespace Infragistics.Win.Printing
 
         Public Function ShowDialog() As DialogResult
             Using dialog As New PrintPreviewDialog()
+                ' Mono's preview draws into the controller it finds on the document, which the last
+                ' preview left there.
+                Document.PrintController = New StandardPrintController()
                 dialog.Document = Document
                 ' The print button is the bar's first item: a ToolStrip on Windows, a ToolBar under Mono.
                 For Each bar As Control In dialog.Controls
