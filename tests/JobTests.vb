@@ -362,17 +362,24 @@ Public Class JobTests
             PfdHost.Answer(DialogResult.Cancel, Sub() host.Pfd.PrintPreview(0, "Pressure", "bar"))
             Assert.True(host.Pfd.UltraPrintDocument1.DefaultPageSettings.Landscape)
             Assert.True(pages > 0)
-            ' A second preview shows its page.
-            Dim white = False
+            ' A second preview shows its page, and its Print button prints on the printer chosen.
+            Dim printed = 0, pressed = False, white = False
+            AddHandler host.Pfd.UltraPrintDocument1.PrintPage, Sub(s, e) If Not host.Pfd.UltraPrintDocument1.PrintController.IsPreview Then printed += 1
             PfdHost.Answer(Sub(f)
-                               Dim view = CType(f, PrintPreviewDialog).PrintPreviewControl
+                               If TypeOf f IsNot PrintPreviewDialog OrElse pressed Then f.DialogResult = DialogResult.OK : Return
+                               Dim view = CType(f, PrintPreviewDialog).PrintPreviewControl, bar = f.Controls.OfType(Of ToolBar)().First(), at = bar.Buttons(0).Rectangle.Location + New Size(5, 5)
                                Using shot As New Bitmap(view.Width, view.Height)
                                    view.DrawToBitmap(shot, view.ClientRectangle)
                                    white = Enumerable.Range(0, view.Width * view.Height).Any(Function(i) shot.GetPixel(i Mod view.Width, i \ view.Width).ToArgb() = Color.White.ToArgb())
                                End Using
-                               f.DialogResult = DialogResult.Cancel
+                               pressed = True
+                               f.BeginInvoke(Sub()
+                                                 PfdHost.Raise(bar, "MouseDown", PfdHost.Mouse(at))
+                                                 PfdHost.Raise(bar, "MouseUp", PfdHost.Mouse(at))
+                                             End Sub)
                            End Sub, Sub() host.Pfd.PrintPreview(0, "Pressure", "bar"))
             Assert.True(white)
+            Assert.Equal(1, printed)
         End Using
     End Sub
 
