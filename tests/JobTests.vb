@@ -234,6 +234,16 @@ Public Class JobTests
             Assert.Equal(2, opened.Count)
             Assert.Equal({units(0)}, opened(0))
             Assert.Equal({units(0), units(1)}, opened(1))
+            ' A click and a Shift+click choose the two pipes (Shift held as Mono's X11 keyboard holds it).
+            Dim swf = GetType(Control).Assembly, flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Static
+            Dim keyState = CType(swf.GetType("System.Windows.Forms.X11Keyboard").GetField("key_state_table", flags).GetValue(swf.GetType("System.Windows.Forms.XplatUIX11").GetField("Keyboard", flags).GetValue(Nothing)), Byte())
+            host.Flow.SelectedItem = Nothing
+            host.Click(host.NodeOf(units(0)))
+            keyState(Keys.ShiftKey) = &H80
+            host.Click(host.NodeOf(units(1)))
+            keyState(Keys.ShiftKey) = 0
+            PfdHost.Raise(host.Flow, "DoubleClick", EventArgs.Empty)
+            Assert.Equal({units(0), units(1)}, opened.Last())
         End Using
     End Sub
 
@@ -261,6 +271,11 @@ Public Class JobTests
             Assert.False(host.Start.DragZoomItem.Checked)
             Assert.Equal(CSng(reported.Last()), host.Flow.Zoom.X)
             Assert.True(host.Flow.Zoom.X > fitted)
+            For Each corner In {10, 20} ' two small rectangles zoom no further than the largest zoom
+                host.Pfd.DragZoomClick()
+                host.Drag(New Point(corner, corner), New Point(corner + 20, corner + 20))
+            Next
+            Assert.Equal(CSng(PFDMainForm.ZoomMaximum), host.Flow.Zoom.X, 3)
         End Using
     End Sub
 
@@ -363,6 +378,24 @@ Public Class JobTests
             PfdHost.Answer(DialogResult.Cancel, Sub() host.Pfd.PrintPreview(0, "Pressure", "bar"))
             Assert.True(host.Pfd.UltraPrintDocument1.DefaultPageSettings.Landscape)
             Assert.True(pages > 0)
+            ' A second preview shows its page, and its Print button prints on the printer chosen.
+            Dim printed = 0, pressed = False, white = False
+            AddHandler host.Pfd.UltraPrintDocument1.PrintPage, Sub(s, e) If Not host.Pfd.UltraPrintDocument1.PrintController.IsPreview Then printed += 1
+            PfdHost.Answer(Sub(f)
+                               If TypeOf f IsNot PrintPreviewDialog OrElse pressed Then f.DialogResult = DialogResult.OK : Return
+                               Dim view = CType(f, PrintPreviewDialog).PrintPreviewControl, bar = f.Controls.OfType(Of ToolBar)().First(), at = bar.Buttons(0).Rectangle.Location + New Size(5, 5)
+                               Using shot As New Bitmap(view.Width, view.Height)
+                                   view.DrawToBitmap(shot, view.ClientRectangle)
+                                   white = Enumerable.Range(0, view.Width * view.Height).Any(Function(i) shot.GetPixel(i Mod view.Width, i \ view.Width).ToArgb() = Color.White.ToArgb())
+                               End Using
+                               pressed = True
+                               f.BeginInvoke(Sub()
+                                                 PfdHost.Raise(bar, "MouseDown", PfdHost.Mouse(at))
+                                                 PfdHost.Raise(bar, "MouseUp", PfdHost.Mouse(at))
+                                             End Sub)
+                           End Sub, Sub() host.Pfd.PrintPreview(0, "Pressure", "bar"))
+            Assert.True(white)
+            Assert.Equal(1, printed)
         End Using
     End Sub
 

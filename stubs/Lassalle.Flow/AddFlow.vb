@@ -346,8 +346,8 @@ Namespace Lassalle.Flow
 #Region "Mouse"
         ''' <summary>
         ''' The selection changes before MouseDown (and so MouseClick) reaches the handlers: a click
-        ''' selects the top-most selectable item alone, Ctrl adds it, and empty canvas clears the
-        ''' selection. Not under MouseAction.Zoom.
+        ''' selects the top-most selectable item alone, Ctrl or Shift adds it, and empty canvas clears
+        ''' the selection. Not under MouseAction.Zoom.
         ''' </summary>
         Protected Overrides Sub OnMouseDown(e As MouseEventArgs)
             Focus()
@@ -361,7 +361,7 @@ Namespace Lassalle.Flow
                 m_LinkOrg = If(Editing AndAlso Not CanMoveNode, TryCast(HitTest(pt, Function(i) TypeOf i Is Node AndAlso DirectCast(i, Node).OutLinkable), Node), Nothing)
                 If MouseAction <> MouseAction.Zoom Then
                     Dim hit = HitTest(pt, Function(i) i.Selectable)
-                    Dim addTo = (ModifierKeys And Keys.Control) = Keys.Control
+                    Dim addTo = (ModifierKeys And (Keys.Control Or Keys.Shift)) <> Keys.None
                     If hit Is Nothing Then
                         If Not addTo Then SelectedItem = Nothing
                     ElseIf addTo Then
@@ -433,9 +433,9 @@ Namespace Lassalle.Flow
         End Sub
 
         ''' <summary>
-        ''' Ends a drag before MouseUp reaches the handlers: a zoom rectangle sets Zoom and scrolls
-        ''' to it, a link drag raises BeforeAddLink and adds the link unless cancelled, and a move
-        ''' raises AfterMove.
+        ''' Ends a drag before MouseUp reaches the handlers: a zoom rectangle sets Zoom (at most 4,
+        ''' the PFD's largest) and scrolls to it, a link drag raises BeforeAddLink and adds the link
+        ''' unless cancelled, and a move raises AfterMove.
         ''' </summary>
         Protected Overrides Sub OnMouseUp(e As MouseEventArgs)
             If m_Pressed AndAlso e.Button = MouseButtons.Left Then
@@ -444,7 +444,7 @@ Namespace Lassalle.Flow
                     Dim r = DragRectangle(e.Location)
                     If r.Width > 4 AndAlso r.Height > 4 Then
                         Dim corner = PointToAddFlow(r.Location)
-                        Dim f = Math.Min(m_View.Width / r.Width, m_View.Height / r.Height)
+                        Dim f = Math.Min(Math.Min(m_View.Width / r.Width, m_View.Height / r.Height), 4 / m_Zoom.X)
                         Zoom = New Zoom(m_Zoom.X * f, m_Zoom.Y * f)
                         ScrollPosition = New Point(CInt(corner.X * m_Zoom.X), CInt(corner.Y * m_Zoom.Y))
                     End If
@@ -577,7 +577,7 @@ Namespace Lassalle.Flow
 
         Private Shared Function TextFormat(a As Alignment) As StringFormat
             Dim name = a.ToString()
-            Dim f As New StringFormat(StringFormatFlags.NoWrap)
+            Dim f As New StringFormat(StringFormatFlags.NoWrap Or StringFormatFlags.NoClip)
             f.Alignment = If(name.StartsWith("Left"), StringAlignment.Near, If(name.StartsWith("Right"), StringAlignment.Far, StringAlignment.Center))
             f.LineAlignment = If(name.EndsWith("TOP"), StringAlignment.Near, If(name.EndsWith("BOTTOM"), StringAlignment.Far, StringAlignment.Center))
             Return f
