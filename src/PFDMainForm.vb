@@ -20,6 +20,7 @@ Partial Public Class PFDMainForm
     ''' the visible area.
     ''' </summary>
     Private Declare Function GetSystemMetrics Lib "user32.dll" (ByVal nIndex As Integer) As Integer
+    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
 
     Public Event PFDSingleClick(node As Annotation, isOnAnn As Boolean)
     Public Event PFDDoubleClick(node As List(Of UnitOperationBase))
@@ -44,6 +45,7 @@ Partial Public Class PFDMainForm
 
 
     Private m_DragIcon As Bitmap
+    Private m_DragCursor As Cursor
 
     Private m_NewUnitOperation As UnitOperationBase
     Private m_NewUnitPosition As Point
@@ -169,8 +171,11 @@ Partial Public Class PFDMainForm
         End If
 
         ' Only one pin is highlighted at a time. It is cleared when the mouse leaves it or moves
-        ' onto a node that is not a pin.
+        ' onto another pin or a node that is not a pin.
         If (m_PFDManager.PinNodes.Contains(hitNode)) Then
+            If (m_MouseSelectedPin IsNot Nothing) Then
+                m_MouseSelectedPin.Selected = False
+            End If
             m_MouseSelectedPin = hitNode
             m_MouseSelectedPin.Selected = True
             Return
@@ -187,7 +192,8 @@ Partial Public Class PFDMainForm
 
     ''' <summary>
     ''' Ignored while the solver runs. With several items selected, the event fires only if every
-    ''' selected node has the same type and none is a ControlValve or ReliefValve.
+    ''' selected node is a unit operation, all of the same type, and none is a ControlValve or
+    ''' ReliefValve.
     ''' </summary>
     Private Sub AddFlow1_DoubleClick(sender As Object, e As EventArgs) Handles AddFlow1.DoubleClick
         If (FlarenetApplication.Instance.CurrentCase.CurrentSolver.IsRunning) Then
@@ -197,7 +203,7 @@ Partial Public Class PFDMainForm
             Dim canPop = True
             Dim uoList As List(Of UnitOperationBase) = New List(Of UnitOperationBase)
             For Each selectNode In AddFlow1.SelectedItems.OfType(Of Node)()
-                If selectNode.Tag.GetType().Equals(GetType(ControlValve)) OrElse selectNode.Tag.GetType().Equals(GetType(ReliefValve)) Then
+                If Not TypeOf selectNode.Tag Is UnitOperationBase OrElse selectNode.Tag.GetType().Equals(GetType(ControlValve)) OrElse selectNode.Tag.GetType().Equals(GetType(ReliefValve)) Then
                     canPop = False
                     Exit For
                 End If
@@ -647,7 +653,8 @@ Partial Public Class PFDMainForm
 
     ''' <summary>
     ''' Uses the icon captured in DragOver as the cursor. A blank 1 by 1 bitmap stands in until the
-    ''' first DragOver.
+    ''' first DragOver. The cursor is made once for each icon, and the one it replaces is released
+    ''' (its icon handle only on Windows, where user32 lives).
     ''' </summary>
     Private Sub AddFlow1_GiveFeedback(sender As Object, e As GiveFeedbackEventArgs) Handles AddFlow1.GiveFeedback
         e.UseDefaultCursors = False
@@ -655,7 +662,15 @@ Partial Public Class PFDMainForm
             If (m_DragIcon Is Nothing) Then
                 m_DragIcon = New Bitmap(1, 1)
             End If
-            Cursor.Current = New Cursor(m_DragIcon.GetHicon())
+            Dim oldCursor As Cursor = m_DragCursor
+            If (oldCursor Is Nothing OrElse oldCursor.Tag IsNot m_DragIcon) Then
+                m_DragCursor = New Cursor(m_DragIcon.GetHicon()) With {.Tag = m_DragIcon}
+            End If
+            Cursor.Current = m_DragCursor
+            If (oldCursor IsNot Nothing AndAlso oldCursor IsNot m_DragCursor) Then
+                If (Environment.OSVersion.Platform = PlatformID.Win32NT) Then DestroyIcon(oldCursor.Handle)
+                oldCursor.Dispose()
+            End If
         Else
             Cursor.Current = Cursors.No
         End If
@@ -1063,6 +1078,9 @@ Partial Public Class PFDMainForm
         g.DrawString(labelValue, m_DefaultPrintingFont, m_DefaultForeBrush, leftMargin + 100, CSng(topMargin + m_DefaultRowHeight * 8))
 
         g.DrawString(FnetResources.Resources.Print_PFD, keyFont, m_DefaultForeBrush, CSng(leftMargin + pageContentWidth / 2), CSng(topMargin + m_DefaultRowHeight * 9.5))
+        titleFont.Dispose()
+        keyFont.Dispose()
+        bravilioImage.Dispose()
 
     End Sub
 
@@ -1080,6 +1098,7 @@ Partial Public Class PFDMainForm
 
         g.DrawString(fileName, m_DefaultPrintingFont, m_DefaultForeBrush, New RectangleF(m_Margin, TotalPageHeight - m_DefaultBottomHeight - m_Margin + m_DefaultRowHeight, PageContentWidth, m_DefaultRowHeight))
         g.DrawString("Printed At " + DateTime.Now.ToString(System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat), m_DefaultPrintingFont, m_DefaultForeBrush, New RectangleF(m_Margin, CSng(TotalPageHeight - m_DefaultBottomHeight - m_Margin + m_DefaultRowHeight * 2), CSng(PageContentWidth), CSng(m_DefaultRowHeight)))
+        myPen.Dispose()
     End Sub
 
     ''' <summary>

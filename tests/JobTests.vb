@@ -36,6 +36,17 @@ Public Class JobTests
         Using host As New PfdHost(Sub() FlarenetApplication.Instance.GetScenarios().Add(New Scenario("Other")))
             host.Pfd.ZoomTo(2)
             Cursor.Position = host.Pfd.PointToScreen(New Point(300, 200))
+            ' The drag cursor is made once for each dragged icon, not at each feedback.
+            Dim dragCursors As New List(Of Cursor)
+            For Each icon In {New Bitmap(8, 8), New Bitmap(8, 8)}
+                host.Handler("AddFlow1_DragOver", host.Flow, New DragEventArgs(New DataObject(New DragItem(GetType(Tee), icon)), 0, 0, 0, DragDropEffects.Move, DragDropEffects.Move))
+                For i = 1 To 2
+                    PfdHost.Raise(host.Flow, "GiveFeedback", New GiveFeedbackEventArgs(DragDropEffects.Move, False))
+                    dragCursors.Add(Cursor.Current)
+                Next
+            Next
+            Assert.Equal(2, dragCursors.Distinct().Count())
+            Assert.Same(dragCursors(0), dragCursors(1))
             Dim tee = Dropped(host, GetType(Tee))
             Assert.IsType(Of Tee)(tee)
             Assert.Equal(New PointF(CInt((300 - 31) / 2), CInt((200 - 31) / 2)), host.NodeOf(tee).Location)
@@ -80,6 +91,12 @@ Public Class JobTests
                                End Sub)
             Connect(host, valve, pipe1)
             Assert.True(valve.IsConnectedWith(pipe1))
+            ' Moving from one pin straight onto another leaves only the second highlighted.
+            Dim pins = {host.Pin(pipe1, ConnectionPosition.Left), host.Pin(pipe1, ConnectionPosition.Right)}
+            For Each pin In pins
+                PfdHost.Raise(host.Flow, "MouseMove", PfdHost.Mouse(host.CentreOf(pin)))
+            Next
+            Assert.Equal({False, True}, pins.Select(Function(pin) pin.Selected))
             Assert.True(pipe1.IsConnectedWith(valve))
 
             Connect(host, pipe1, pipe2)
@@ -221,6 +238,9 @@ Public Class JobTests
                                    units.Add(PfdHost.NewUnit(Of Pipe)(300, 100))
                                    units.Add(PfdHost.NewUnit(Of ControlValve)(100, 300))
                                    units.Add(PfdHost.NewUnit(Of ControlValve)(300, 300))
+                                   For Each x In {100, 300}
+                                       FlarenetApplication.Instance.CurrentCase.AnnoManager.AddAnnotation(New Annotation With {.Text = "Note", .Location = New PointF(x, 500)})
+                                   Next
                                End Sub)
             Dim opened As New List(Of List(Of UnitOperationBase))
             AddHandler host.Pfd.PFDDoubleClick, Sub(nodes) opened.Add(nodes)
@@ -229,6 +249,13 @@ Public Class JobTests
                 For Each i In selection
                     host.NodeOf(units(i)).Selected = True
                 Next
+                PfdHost.Raise(host.Flow, "DoubleClick", EventArgs.Empty)
+            Next
+            ' Two notes or two unit labels open nothing.
+            For Each nodes In {host.Manager.AnnotationNodes, host.Manager.LabelNodes}
+                host.Flow.SelectedItem = Nothing
+                nodes(0).Selected = True
+                nodes(1).Selected = True
                 PfdHost.Raise(host.Flow, "DoubleClick", EventArgs.Empty)
             Next
             Assert.Equal(2, opened.Count)
