@@ -54,7 +54,7 @@ Partial Public Class PFDMainForm
     ''' <summary>
     ''' True while Ctrl is held after the key-down switched modes.
     ''' </summary>
-    Private bPress As Boolean = False
+    Private bCtrlPressed As Boolean = False
 
     Private m_DisplayVariableName As String
     Private m_DisplayVariableUnit As String
@@ -102,7 +102,7 @@ Partial Public Class PFDMainForm
         ' This call is required by the Windows Form Designer.
         InitializeComponent()
         m_PFDManager = New PFDManager(AddFlow1)
-        AddHandler m_PFDManager.PropertyChanged, AddressOf PDFManagerPropertyChanged
+        AddHandler m_PFDManager.PropertyChanged, AddressOf PFDManagerPropertyChanged
 
     End Sub
 
@@ -354,9 +354,9 @@ Partial Public Class PFDMainForm
     ''' it. Each half is made only when both of its pins are found, so one half can be made without
     ''' the other.
     ''' </summary>
-    Private Sub ConnectTwoPipesOrNotPipes(ByVal orignalNode As Node, ByVal destinalNode As Node, ByVal newItem As DragItem)
-        Dim orgParentNode As Node = PFDManager.GetTopNode(orignalNode)
-        Dim dstParentNode As Node = PFDManager.GetTopNode(destinalNode)
+    Private Sub ConnectTwoPipesOrNotPipes(ByVal originalNode As Node, ByVal destinationNode As Node, ByVal newItem As DragItem)
+        Dim orgParentNode As Node = PFDManager.GetTopNode(originalNode)
+        Dim dstParentNode As Node = PFDManager.GetTopNode(destinationNode)
         Dim fromOp As UnitOperationBase = CType(orgParentNode.Tag, UnitOperationBase)
         Dim toOp As UnitOperationBase = CType(dstParentNode.Tag, UnitOperationBase)
 
@@ -365,8 +365,8 @@ Partial Public Class PFDMainForm
         Dim newNode As Node = AddNewNodeBetweenTwoNodes(newItem, newPoint)
         Dim newOp As UnitOperationBase = CType(newNode.Tag, UnitOperationBase)
 
-        Dim orgPinNodeLocation As Point = PointToScreen(New Point(CInt(orignalNode.Location.X + orignalNode.Size.Width / 2), CInt(orignalNode.Location.Y + orignalNode.Size.Height / 2)))
-        Dim srcNode As Node = m_PFDManager.FindNearestAvailablePinNode(orignalNode, orgPinNodeLocation)
+        Dim orgPinNodeLocation As Point = PointToScreen(New Point(CInt(originalNode.Location.X + originalNode.Size.Width / 2), CInt(originalNode.Location.Y + originalNode.Size.Height / 2)))
+        Dim srcNode As Node = m_PFDManager.FindNearestAvailablePinNode(originalNode, orgPinNodeLocation)
         Dim dstNode1 As Node = m_PFDManager.FindNearestAvailablePinNode(newNode, newPoint)
 
         If srcNode IsNot Nothing AndAlso dstNode1 IsNot Nothing Then
@@ -374,7 +374,7 @@ Partial Public Class PFDMainForm
             fromOp.AddConnection(CType(srcNode.Tag, ConnectionPosition), New ConnectionInfo(CType(dstNode1.Tag, ConnectionPosition), newOp))
             FlarenetApplication.Instance.SubmitNodeChanges(Me, fromOp)
         End If
-        dstNode1 = m_PFDManager.FindNearestAvailablePinNode(destinalNode, Cursor.Position)
+        dstNode1 = m_PFDManager.FindNearestAvailablePinNode(destinationNode, Cursor.Position)
         Dim srcNode1 As Node = m_PFDManager.FindNearestAvailablePinNode(newNode, newPoint)
         If dstNode1 IsNot Nothing AndAlso srcNode1 IsNot Nothing Then
             dstNode1.Links.Add(srcNode1)
@@ -395,11 +395,11 @@ Partial Public Class PFDMainForm
         ElseIf e.Control AndAlso e.KeyCode = Keys.F Then
             ' Clears the Ctrl flag and switches the mode back now, so the later Ctrl key-up does
             ' not switch it a second time.
-            bPress = False
+            bCtrlPressed = False
             ArrangeConnect()
             PopupLocateObjectDialog()
-        ElseIf e.Control AndAlso Not bPress Then
-            bPress = True
+        ElseIf e.Control AndAlso Not bCtrlPressed Then
+            bCtrlPressed = True
             ArrangeConnect()
         End If
     End Sub
@@ -490,8 +490,8 @@ Partial Public Class PFDMainForm
             Else
                 DeleteObjects()
             End If
-        ElseIf e.KeyCode = Keys.ControlKey AndAlso bPress Then
-            bPress = False
+        ElseIf e.KeyCode = Keys.ControlKey AndAlso bCtrlPressed Then
+            bCtrlPressed = False
 
             ArrangeConnect()
         End If
@@ -561,7 +561,7 @@ Partial Public Class PFDMainForm
         End If
     End Sub
 
-    Private Sub PDFManagerPropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)
+    Private Sub PFDManagerPropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)
         If (e.PropertyName = "ZoomFactor") Then
             RaiseEvent PFDZoomFactorChanged(m_PFDManager.ZoomFactor)
         End If
@@ -1136,7 +1136,7 @@ Partial Public Class PFDMainForm
             m_Column = m_Column + 1
             ' headHeight here is 210 - 100 = 110. That is taken off the available height of every
             ' tile.
-            DrwaPage(pageContentWidth, availableheight, m_PfdStartPointX, m_PfdStartPointY, m_PfdStartPointY - 100, e)
+            DrawPage(pageContentWidth, availableheight, m_PfdStartPointX, m_PfdStartPointY, m_PfdStartPointY - 100, e)
 
         End If
 
@@ -1146,14 +1146,14 @@ Partial Public Class PFDMainForm
     ''' Rounds the division up for positive values. Example: 1700 over 800 gives 2 with 100 left
     ''' over, so 3. 1600 over 800 gives exactly 2. A dividend of zero or less gives 0.
     ''' </summary>
-    Private Function GetIntDividedNum(ByVal srDivided As Double, ByVal srDivide As Double) As Integer
-        Dim quotient As Double = srDivided Mod srDivide    ' Compute integer remainder.
-        Dim newSrDivided As Double = (srDivided - quotient) / srDivide  ' Compute integer quotient.
+    Private Function GetIntDividedNum(ByVal dividend As Double, ByVal divisor As Double) As Integer
+        Dim remainder As Double = dividend Mod divisor    ' Compute integer remainder.
+        Dim quotient As Double = (dividend - remainder) / divisor  ' Compute integer quotient.
         Dim result As Integer = 0
-        If newSrDivided > 0 Then
-            result = CInt(newSrDivided)
+        If quotient > 0 Then
+            result = CInt(quotient)
         End If
-        If quotient > Double.Epsilon Then
+        If remainder > Double.Epsilon Then
             result = result + 1
         End If
         Return result
@@ -1164,18 +1164,18 @@ Partial Public Class PFDMainForm
     ''' Each call prints one page and sets HasMorePages. Each slice is cut, and the pages counted,
     ''' at the page's content width and at availableheight minus headHeight.
     ''' </summary>
-    Private Sub DrwaPage(ByVal pageContentWidth As Integer, ByVal availableheight As Integer, ByVal pfdStartPointX As Integer, ByVal pfdStartPointY As Integer, ByVal headHeight As Integer, ByVal e As PrintPageEventArgs)
+    Private Sub DrawPage(ByVal pageContentWidth As Integer, ByVal availableheight As Integer, ByVal pfdStartPointX As Integer, ByVal pfdStartPointY As Integer, ByVal headHeight As Integer, ByVal e As PrintPageEventArgs)
 
         Dim totalRowNum As Integer = GetIntDividedNum(m_ImageToPrint.Height, availableheight - headHeight)
         Dim totalColumnNum As Integer = GetIntDividedNum(m_ImageToPrint.Width, pageContentWidth)
-        Dim rectHeigth As Integer
+        Dim rectHeight As Integer
         If (m_Row = totalRowNum) Then
             ' The last row and the last column only get what is left of the image. Every other
             ' slice gets the full width or height. Example: content width 900 with an image 2000
             ' wide leaves 2000 - 2*900 = 200 for the last column.
-            rectHeigth = m_ImageToPrint.Height - (totalRowNum - 1) * (availableheight - headHeight)
+            rectHeight = m_ImageToPrint.Height - (totalRowNum - 1) * (availableheight - headHeight)
         Else
-            rectHeigth = (availableheight - headHeight)
+            rectHeight = (availableheight - headHeight)
         End If
 
         Dim rectWidth As Integer
@@ -1189,7 +1189,7 @@ Partial Public Class PFDMainForm
         ' column 2 starts at (900, 515).
         Dim srcx As Integer = pageContentWidth * (m_Column - 1)
         Dim srcy As Integer = (availableheight - headHeight) * (m_Row - 1)
-        e.Graphics.DrawImage(m_ImageToPrint, New Rectangle(pfdStartPointX, pfdStartPointY, rectWidth, rectHeigth), srcx, srcy, rectWidth, rectHeigth, GraphicsUnit.Pixel)
+        e.Graphics.DrawImage(m_ImageToPrint, New Rectangle(pfdStartPointX, pfdStartPointY, rectWidth, rectHeight), srcx, srcy, rectWidth, rectHeight, GraphicsUnit.Pixel)
 
         If (FlarenetApplication.Instance.GetPreferences().PrintFooter) Then
             ' Pages are numbered row by row. Example: with 3 columns, row 2 column 1 is page 1 +

@@ -1524,14 +1524,13 @@ Public Class PFDManager
 
     For Each copyUo In m_CopyObjects
       uo = FlarenetApplication.Instance.CreateNewUnitOperationObject(Me, copyUo.GetType(), False, True)
-      Dim bIsUniueName As Boolean
+      Dim bNameExists As Boolean
 
-      ' CheckIsUniqeName returns True when the name is already taken. CopyFrom therefore
-      ' receives True only when no existing unit has that name.
-      bIsUniueName = CheckIsUniqeName(copyUo.Name)
+      ' CopyFrom receives True only when no existing unit has that name.
+      bNameExists = NameExists(copyUo.Name)
       positionPoint = osPosition(copyUo)
 
-      uo.CopyFrom(copyUo, Not (bIsUniueName))
+      uo.CopyFrom(copyUo, Not (bNameExists))
 
       ' Save the new source data if the object is a source
       If Me.m_CopySrcDataLookup IsNot Nothing Then
@@ -1591,7 +1590,7 @@ Public Class PFDManager
   ''' <param name="oldName">Name.</param>
   ''' <returns>True if a unit operation already has the name.</returns>
   ''' <remarks></remarks>
-  Private Function CheckIsUniqeName(ByVal oldName As String) As Boolean
+  Private Function NameExists(ByVal oldName As String) As Boolean
 
     For Each uo In FlarenetApplication.Instance.GetUnitOps()
       If oldName = uo.Name Then
@@ -1608,7 +1607,7 @@ Public Class PFDManager
   Private Function GetUOPositions(ByVal copyObjects As List(Of UnitOperationBase), ByVal cursorPosition As Point) As Dictionary(Of UnitOperationBase, PointF)
     Dim isFirstPasteData As Boolean = True
     Dim firstOldPosition As PointF
-    Dim currentPositon As PointF
+    Dim currentPosition As PointF
     Dim firstNewPosition As PointF = Nothing
     Dim differenceX As Single = 0.0F
     Dim differenceY As Single = 0.0F
@@ -1632,13 +1631,13 @@ Public Class PFDManager
         firstNewPosition = New PointF(differenceX, differenceY)
         isFirstPasteData = False
       Else
-        currentPositon = CType(currentUO.ExtendedProperties("Position"), PointF)
+        currentPosition = CType(currentUO.ExtendedProperties("Position"), PointF)
         firstOldPosition = CType(firstUO.ExtendedProperties("Position"), PointF)
 
         ' Keeps each unit's original offset from the first unit. With the first unit old
         ' (100,60) and new (200,125), a unit at old (50,50) lands at (150,115).
-        differenceX = currentPositon.X - firstOldPosition.X + firstNewPosition.X
-        differenceY = currentPositon.Y - firstOldPosition.Y + firstNewPosition.Y
+        differenceX = currentPosition.X - firstOldPosition.X + firstNewPosition.X
+        differenceY = currentPosition.Y - firstOldPosition.Y + firstNewPosition.Y
 
         ' leftChange and topChange end up as the largest negative overshoot on each axis. Only
         ' units after the first are checked.
@@ -1724,9 +1723,9 @@ Public Class PFDManager
           Dim newPipe As Pipe = TryCast(newUnitOperation, Pipe)
           Dim oldPipe As Pipe = TryCast(oldUnitOperation, Pipe)
           For fittingIndex As Integer = 0 To oldPipe.Fittings.Count - 1
-            For Each fittingPropertry As Reflection.PropertyInfo In oldPipe.Fittings(fittingIndex).GetType().GetProperties(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic)
-              If ((fittingPropertry.PropertyType.IsValueType Or fittingPropertry.PropertyType.Equals(GetType(String)))) Then
-                TransferValuesFromOldToNew(oldPipe.Fittings(fittingIndex), newPipe.Fittings(fittingIndex), fittingPropertry)
+            For Each fittingProperty As Reflection.PropertyInfo In oldPipe.Fittings(fittingIndex).GetType().GetProperties(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic)
+              If ((fittingProperty.PropertyType.IsValueType Or fittingProperty.PropertyType.Equals(GetType(String)))) Then
+                TransferValuesFromOldToNew(oldPipe.Fittings(fittingIndex), newPipe.Fittings(fittingIndex), fittingProperty)
               End If
             Next
           Next
@@ -2283,7 +2282,7 @@ Public Class PFDManager
 
 #End Region
 
-#Region "handleUOProrpertyChanged"
+#Region "handleUOPropertyChanged"
 
   ''' <summary>
   ''' Event handler for the UO property changed event.
