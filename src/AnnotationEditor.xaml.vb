@@ -74,7 +74,6 @@ Partial Public Class AnnotationEditor
 
             ApplyWysiwyg()
         End If
-        fontdlg = Nothing
     End Sub
 
     Private Sub UltraButtonOK_Click(sender As Object, e As EventArgs) Handles UltraButtonOK.Click

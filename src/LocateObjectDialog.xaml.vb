@@ -72,7 +72,6 @@ Partial Public Class LocateObjectDialog
     End Sub
 
     Private Sub ListBoxItem_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs)
-        Dim listBoxItem = DirectCast(sender, ListBoxItem)
         If listbox.SelectedItem Is Nothing Then
             ' NOP
         Else

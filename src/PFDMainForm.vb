@@ -9,9 +9,7 @@ Imports System.Collections.ObjectModel
 Imports FnetResources
 Imports Microsoft.Practices.Composite.Events
 Imports System.Windows.Forms.VisualStyles
-Imports Infragistics.Documents.Reports.Grid
 Imports Infragistics.Documents.Reports.Report.Section
-Imports Lassalle.PrnFlow
 
 Partial Public Class PFDMainForm
 
@@ -430,7 +428,6 @@ Partial Public Class PFDMainForm
             If selectItem.GetType().Equals(GetType(Node)) Then
                 Dim movedNode As Node = CType(selectItem, Node)
                 If PFDManager.IsTopNode(movedNode) Then
-                    Dim uo As UnitOperationBase = CType(movedNode.Tag, UnitOperationBase)
                     Dim moveLabelNode As Node = m_PFDManager.FindLabel(movedNode)
                     If movedNode.Location.X + iX < 0 OrElse movedNode.Location.Y + iY < 0 OrElse moveLabelNode.Location.X + iX < 0 OrElse moveLabelNode.Location.Y + iY < 0 Then
                         bMove = False
@@ -551,7 +548,7 @@ Partial Public Class PFDMainForm
                 Dim nDiagramSize As SizeF = AddFlow1.GetDiagramSize
                 ' The shift is scaled by the larger diagram side per 1000, times the zoom.
                 ' Example: a 2000 by 1500 diagram at zoom 1 multiplies Adjust by 2.
-                Dim nFactor As Double = Math.Max(CSng(nDiagramSize.Width) / 1000, CSng(nDiagramSize.Height) / 1000)
+                Dim nFactor As Double = Math.Max(nDiagramSize.Width / 1000, nDiagramSize.Height / 1000)
                 nFactor = m_PFDManager.ZoomFactor * nFactor
                 Dim y As Integer = CInt(AddFlow1.ScrollPosition.Y + Adjust.Y * nFactor)
                 Dim x As Integer = CInt(AddFlow1.ScrollPosition.X + Adjust.X * nFactor)
@@ -931,7 +928,6 @@ Partial Public Class PFDMainForm
         Dim exportImage As Imaging.Metafile
         Select Case selectedIndex
             Case 0
-                Dim Zoom As Double = m_PFDManager.ZoomFactor
                 m_PFDManager.ZoomAll()
                 exportImage = AddFlow1.ExportMetafile(False, True, False, True)
                 m_ImageToPrint = exportImage
@@ -940,7 +936,6 @@ Partial Public Class PFDMainForm
                     MessageBox.Show(FnetResources.ResourcesMessage.Message_NoSelection, FnetResources.Resources.Wizard_BravilioFlareSystemAnalyzer, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     Return
                 End If
-                Dim dd As Lassalle.PrnFlow.PrnFlow = New Lassalle.PrnFlow.PrnFlow()
                 Dim scrollPos As Point = AddFlow1.ScrollPosition
                 ' Scrolls to the selection's top-left for the export, then restores the user's
                 ' scroll position.
@@ -960,7 +955,6 @@ Partial Public Class PFDMainForm
                 m_ImageToPrint = ScreenCapturer.Capture(AddFlow1.Handle, AddFlow1.Width - vScrollWidth, AddFlow1.Height - hScrollHeight)
             Case 3
                 m_PrintAllTiled = True
-                Dim dd As Lassalle.PrnFlow.PrnFlow = New Lassalle.PrnFlow.PrnFlow()
                 Dim scrollPos As Point = AddFlow1.ScrollPosition
                 AddFlow1.ScrollPosition = New Point(0, 0)
                 exportImage = AddFlow1.ExportMetafile(False, False, True, True)

@@ -487,10 +487,8 @@ Public Class PFDManager
     End If
 
     Dim iconNode = FindNode(operation)
-    Dim labelText = String.Empty
     Dim labelNode = FindLabel(iconNode)
     If labelNode IsNot Nothing Then
-      labelText = labelNode.Text
       labelNode.Text = operation.Name
       iconNode.Tooltip = operation.Name
 
@@ -1760,7 +1758,6 @@ Public Class PFDManager
     Dim newUo As UnitOperationBase = Nothing
     Dim connectionDict As Dictionary(Of ConnectionPosition, ConnectionInfo) = Nothing
     For Each oldUo As KeyValuePair(Of UnitOperationBase, UnitOperationBase) In newUOsList
-      Dim oldUo1 As UnitOperationBase = oldUo.Key
       newUo = oldUo.Value
       connectionDict = m_CopyConnectionInfo(oldUo.Key)
       If (connectionDict.ContainsKey(ConnectionPosition.Left)) Then
@@ -1808,7 +1805,7 @@ Public Class PFDManager
   Private Sub ControlColorOfLabel(ByVal operation As UnitOperationBase, ByVal labelNode As Node)
     ' Despite its name, this only resets the parent icon's image (ignored, wire-frame,
     ' rotation). The label's colour is not touched.
-    Dim iconNode = Me.GetTopNode(labelNode)
+    Dim iconNode = GetTopNode(labelNode)
     iconNode.ImageIndex = Me.GetImageIndexForUnitOperation(operation, PFDMainForm.GetRotationFlipType(operation))
   End Sub
 
