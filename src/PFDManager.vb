@@ -1399,11 +1399,11 @@ Public Class PFDManager
 
           ElseIf String.Compare(unitText, m_unitArray(20), True) = 0 Then
             'MABP Approach
-            Dim ma = -32767.0
+            Dim ma = DoubleSimVar.Unknown
             ' This is the percentage of the way from atmospheric to allowed pressure. With
             ' PresCalc 300, atmospheric 100 and PresAllow 500: (300 - 100) / (500 - 100) * 100 =
             ' 50. A missing PresCalc leaves -32767, which shows "n/a".
-            If ((su.SrcData.PresCalc.GetValue(unit) <> -32767)) Then
+            If ((su.SrcData.PresCalc.GetValue(unit) <> DoubleSimVar.Unknown)) Then
               Dim patm = FlarenetApplication.Instance.CurrentCase.CurrentSolver.AtmosphericPressure.GetValue(unit)
               ma = ((su.SrcData.PresCalc.GetValue(unit) - patm) / (su.SrcData.PresAllow.GetValue(unit) - patm)) * 100.0
             End If
@@ -1814,7 +1814,7 @@ Public Class PFDManager
     Dim invalidString As String = "n/a"
 
     ' The sentinel is compared exactly, so only a value equal to -32767 shows "n/a".
-    If value = -32767 Then
+    If value = DoubleSimVar.Unknown Then
       formatStr = invalidString
     ElseIf String.IsNullOrEmpty(format) Then
       formatStr = value.ToString(Globalization.CultureInfo.CurrentCulture)
@@ -1842,11 +1842,11 @@ Public Class PFDManager
 
     ' -32767 marks a missing value. If only one side is missing, that side alone shows "n/a", as
     ' in "n/a / 12.34". If both are missing, the result is a single "n/a".
-    If numerator = -32767 AndAlso denominator <> -32767 Then
+    If numerator = DoubleSimVar.Unknown AndAlso denominator <> DoubleSimVar.Unknown Then
       formatStr = String.Format(Globalization.CultureInfo.CurrentCulture, pattern, invalidString, denominator)
-    ElseIf numerator <> -32767 AndAlso denominator = -32767 Then
+    ElseIf numerator <> DoubleSimVar.Unknown AndAlso denominator = DoubleSimVar.Unknown Then
       formatStr = String.Format(Globalization.CultureInfo.CurrentCulture, pattern, numerator, invalidString)
-    ElseIf numerator = -32767 AndAlso denominator = -32767 Then
+    ElseIf numerator = DoubleSimVar.Unknown AndAlso denominator = DoubleSimVar.Unknown Then
       formatStr = invalidString
     Else
       formatStr = String.Format(Globalization.CultureInfo.CurrentCulture, pattern, numerator, denominator)
@@ -2251,7 +2251,7 @@ Public Class PFDManager
     Dim connectList As List(Of ConnectionInfo) = p.GetAllConnectedConnections()
     For Each con As ConnectionInfo In connectList
       If (con.ParentUnitOperation.GetType().Equals(GetType(ControlValve)) OrElse con.ParentUnitOperation.GetType().Equals(GetType(ReliefValve))) Then
-        If (matchedTail = -32767) Then
+        If (matchedTail = DoubleSimVar.Unknown) Then
           Return False
         End If
 
@@ -2262,7 +2262,7 @@ Public Class PFDManager
         Next
 
       ElseIf (con.ParentUnitOperation.GetType().Equals(GetType(FlareTip))) Then
-        If (matchedHead = -32767) Then
+        If (matchedHead = DoubleSimVar.Unknown) Then
           Return False
         End If
 
