@@ -232,7 +232,7 @@ Partial Public Class PFDMainForm
             RaiseEvent PFDDoubleClick(uoList)
         ElseIf PFDManager.IsAnnotation(selectedObject) Then
             For Each tmpAnn In FlarenetApplication.Instance.CurrentCase.AnnoManager.Annotations
-                If selectedObject.Tag Is CType(tmpAnn, Annotation) Then
+                If selectedObject.Tag Is tmpAnn Then
                     ShowAnnotationForm(tmpAnn, False)
                     Return
                 End If
@@ -258,7 +258,7 @@ Partial Public Class PFDMainForm
             End If
             If PFDManager.IsAnnotation(selectNode) Then
                 For Each tmpAnn In FlarenetApplication.Instance.CurrentCase.AnnoManager.Annotations
-                    If selectNode.Tag Is CType(tmpAnn, Annotation) Then
+                    If selectNode.Tag Is tmpAnn Then
                         SelectedAnnotation = CType(selectNode.Tag, Annotation)
                         isOnAnn = True
                         Exit For
@@ -689,14 +689,12 @@ Partial Public Class PFDMainForm
     Public Function RouteOrthogonal() As Boolean
         m_IsStraightLine = Not m_IsStraightLine
         Dim bReturnValue As Boolean
-        Dim Normal As LineStyle = LineStyle.Straight
-        Dim orthogonal As LineStyle = LineStyle.OrthogonalEx
 
         If m_IsStraightLine Then
-            m_PFDManager.ChangeLinkStyles(Normal)
+            m_PFDManager.ChangeLinkStyles(LineStyle.Straight)
             bReturnValue = False
         Else
-            m_PFDManager.ChangeLinkStyles(orthogonal)
+            m_PFDManager.ChangeLinkStyles(LineStyle.OrthogonalEx)
             bReturnValue = True
         End If
 
@@ -1066,7 +1064,7 @@ Partial Public Class PFDMainForm
                 labelValue = m_DisplayVariableName
             End If
         Else
-            labelValue = FlarenetApplication.Instance.DocumentationDescriptions.Label.ToString()
+            labelValue = FlarenetApplication.Instance.DocumentationDescriptions.Label
         End If
         g.DrawString(FnetResources.Resources.Print_Label, m_DefaultPrintingFont, m_DefaultForeBrush, leftMargin, CSng(topMargin + m_DefaultRowHeight * 8))
         g.DrawString(labelValue, m_DefaultPrintingFont, m_DefaultForeBrush, leftMargin + 100, CSng(topMargin + m_DefaultRowHeight * 8))
